@@ -263,13 +263,13 @@ CheckTable:
         Try
 
             vStopThreads = 1
-            listener2.Stop()
             Th2.Abort()
+            listener2.Stop()
 
             Dim i As Integer
             For i = 0 To vMaxNumPlayers - 1
-                If Not (vMassListenerForClient(i) Is Nothing) Then vMassListenerForClient(i).Stop()
                 If Not (vMassThForClient(i) Is Nothing) Then vMassThForClient(i).Abort()
+                If Not (vMassListenerForClient(i) Is Nothing) Then vMassListenerForClient(i).Stop()
             Next
         Catch ex As Exception
 
@@ -1672,7 +1672,7 @@ Indentificator9:
                                                 If fNumberOfThePlayer = 1 And vMassGame_Tables(kol4).vFlagUpdateRecord_of_courses_P1 = 1 Then v3_1 = 1
                                             End If
                                             If vMassGame_Tables(kol4).vPlayer2BehindATable = 1 Then
-                                                If fNumberOfThePlayer = 2 And vMassGame_Tables(kol4).vFlagUpdateRecord_of_courses_P1 = 1 Then v3_2 = 1
+                                                If fNumberOfThePlayer = 2 And vMassGame_Tables(kol4).vFlagUpdateRecord_of_courses_P2 = 1 Then v3_2 = 1
                                             End If
                                             If v3_1 = 0 And v3_2 = 0 Then
                                                 kolCycles = kolCycles + 1
@@ -2747,6 +2747,7 @@ End1:
                         vMass_Port(i) = Nothing
                         vMass_Presence(i) = 0
 
+                        vMassThForClient(i).Abort()
                         vMassListenerForClient(i).Stop()
                         vMassListenerForClient(i) = Nothing
                         vMass_PortForClient(i) = -1
@@ -2757,7 +2758,6 @@ End1:
 
                         vNum_Players = vNum_Players - 1
 
-                        vMassThForClient(i).Abort()
                         vMassThForClient(i) = Nothing
                         Exit For
                     End If
