@@ -14,6 +14,10 @@ Public Class TableTests
     End Sub
 
     Public Overrides Sub Dispose()
+        ' Stopping a server leaves its tables' timers running, and they rate through vServer
+        For Each vTable In If(vServer.vMassGame_Tables, {})
+            vTable?.fStopTimer2()
+        Next
         MyBase.Dispose()
         vAlice.Dispose()
         vBob.Dispose()
