@@ -48,12 +48,15 @@ Public Class TableTests
         vAlice.fWait("Your_course")
     End Sub
 
-    ' Plays a move and waits until the other player is told to move
-    Private Sub fMove(vClient As TestClient, vCell As Integer)
-        Dim vOther = If(vClient Is vAlice, vBob, vAlice)
-        vOther.fClear()
-        vClient.fField("Set_symbol_in_data_pole", If(vClient Is vAlice, "+", "0") & ":" & vCell)
-        vOther.fWait("Your_course")
+    ' Plays the moves in turn from vClient on, each time waiting until the other is told to move
+    Private Sub fMoves(vClient As TestClient, ParamArray vCells As Integer())
+        For Each vCell In vCells
+            Dim vOther = If(vClient Is vAlice, vBob, vAlice)
+            vOther.fClear()
+            vClient.fField("Set_symbol_in_data_pole", If(vClient Is vAlice, "+", "0") & ":" & vCell)
+            vOther.fWait("Your_course")
+            vClient = vOther
+        Next
     End Sub
 
     <Fact>
@@ -83,15 +86,12 @@ Public Class TableTests
         IO.File.WriteAllLines("Rating.txt", {"Alice 1500", "Carol 1600"})
         fSeatBoth(15, 40, 1)
         fStartGame()
-        fMove(vAlice, 108)
+        fMoves(vAlice, 108)
         vBob.fField("Set_symbol_in_data_pole", "0:108")
         Thread.Sleep(1000)
         Assert.Equal("+"c, vServer.vMassGame_Tables(0).vpole1(7, 3))
         Assert.Equal(2, vServer.vMassGame_Tables(0).vCourseNumber)
-        Dim vCells = {123, 109, 124, 110, 125, 111, 126}
-        For k = 0 To vCells.Length - 1
-            fMove(If(k Mod 2 = 0, vBob, vAlice), vCells(k))
-        Next
+        fMoves(vBob, 123, 109, 124, 110, 125, 111, 126)
         vAlice.fField("Set_symbol_in_data_pole", "+:112")
         vBob.fWait("GameIsFinished", "1")
         Assert.Equal("7_Player1_Alice_7_Player2_Bob_17_ChangeNumRatingP1_10_17_ChangeNumRatingP2_-10_14_NewNumRatingP1_1510_14_NewNumRatingP2_1490", vBob.fWait("Statistics"))
@@ -105,10 +105,7 @@ Public Class TableTests
     Public Sub Moves_FullBoardIsADraw()
         fSeatBoth(3, 40, 0)
         fStartGame()
-        Dim vCells = {0, 1, 2, 4, 3, 5, 7, 6}
-        For k = 0 To vCells.Length - 1
-            fMove(If(k Mod 2 = 0, vAlice, vBob), vCells(k))
-        Next
+        fMoves(vAlice, 0, 1, 2, 4, 3, 5, 7, 6)
         vAlice.fField("Set_symbol_in_data_pole", "+:8")
         vBob.fWait("GameIsFinished", "1")
         Assert.Contains("_ChangeNumRatingP1_0_", vBob.fWait("Statistics"))
@@ -150,7 +147,7 @@ Public Class TableTests
         Dim vFresh = "Size_pole_5_Symbols_pole_" & New String("."c, 25)
         fSeatBoth(5, 40, 0)
         fStartGame()
-        fMove(vAlice, 12)
+        fMoves(vAlice, 12)
         vAlice.fSend("Begin_new_game_Table_number", "_0")
         vBob.fWait("BeginNewGame")
         vBob.fSend("Get_data_pole_Table_number", "_0")
