@@ -107,8 +107,9 @@ Module Module1
                 ' the top of the loop.
                 If (vFlagError = 1) Then Exit Sub
 
-                ' Takes the second address DNS returns for this host, not the first.
-                vStr = System.Net.Dns.GetHostAddresses(System.Net.Dns.GetHostName()).GetValue(1).ToString()
+                ' Takes the second address DNS returns for this host, not the first; a host with
+                ' one address gets that one.
+                vStr = System.Net.Dns.GetHostAddresses(System.Net.Dns.GetHostName()).Take(2).Last().ToString()
                 vServer.fSetIP_address_LAN(vStr, vFlagError)
                 If (vFlagError = 1) Then Exit Sub
 
@@ -118,21 +119,22 @@ Module Module1
                 System.Console.WriteLine(vLocRM.GetString("String6"))
                 vStr = System.Console.ReadLine()
 
-                vServer.fSetMaxNumPlayers(CInt(vStr), vFlagError)
+                ' An answer that is no whole number goes to the setter as -1, which it refuses.
+                vServer.fSetMaxNumPlayers(If(q.fCheckInteger(vStr), CInt(vStr), -1), vFlagError)
                 If (vFlagError = 1) Then Exit Sub
 
 
                 System.Console.WriteLine(vLocRM.GetString("String7"))
                 vStr = System.Console.ReadLine()
 
-                vServer.fSetMaxNumGame_Tables(CInt(vStr), vFlagError)
+                vServer.fSetMaxNumGame_Tables(If(q.fCheckInteger(vStr), CInt(vStr), -1), vFlagError)
                 If (vFlagError = 1) Then Exit Sub
 
 
                 System.Console.WriteLine(vLocRM.GetString("String8"))
                 vStr = System.Console.ReadLine()
 
-                vServer.fSetPort(CInt(vStr), vFlagError)
+                vServer.fSetPort(If(q.fCheckInteger(vStr), CInt(vStr), -1), vFlagError)
                 If (vFlagError = 1) Then Exit Sub
 
                 If (vServer.fInit()) Then
@@ -140,9 +142,7 @@ Module Module1
                     vServerStarted = 1
                 End If
 
-            End If
-
-            If (vStr = "2") Then
+            ElseIf (vStr = "2") Then
 
                 vStr = vLocRM.GetString("String10")
 
@@ -152,7 +152,7 @@ Module Module1
 
                 System.Console.WriteLine(vLocRM.GetString("String9") + " " + vStr)
 
-                vStr = System.Net.Dns.GetHostAddresses(System.Net.Dns.GetHostName()).GetValue(1).ToString()
+                vStr = System.Net.Dns.GetHostAddresses(System.Net.Dns.GetHostName()).Take(2).Last().ToString()
                 vServer.fSetIP_address_LAN(vStr, vFlagError)
 
                 If (vFlagError = 1) Then Exit Sub

@@ -712,7 +712,7 @@ EndIndentificator3:
                                             If vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P1 = 1 Then v3_1 = 1
                                         End If
                                         If vMassGame_Tables(kol4).vPlayer2BehindATable = 1 Then
-                                            If vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P1 = 1 Then v3_2 = 1
+                                            If vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P2 = 1 Then v3_2 = 1
                                         End If
                                         If (v3_1 = 0 And vMassGame_Tables(kol4).vPlayer1BehindATable = 1) Or (v3_2 = 0 And vMassGame_Tables(kol4).vPlayer2BehindATable = 1) Then
                                             kolCycles = kolCycles + 1
@@ -738,7 +738,7 @@ EndIndentificator3:
                                             If vMassGame_Tables(kol4).vFlagP2ReadyUpdated_P1 = 1 Then v3_1 = 1
                                         End If
                                         If vMassGame_Tables(kol4).vPlayer2BehindATable = 1 Then
-                                            If vMassGame_Tables(kol4).vFlagP2ReadyUpdated_P1 = 1 Then v3_2 = 1
+                                            If vMassGame_Tables(kol4).vFlagP2ReadyUpdated_P2 = 1 Then v3_2 = 1
                                         End If
                                         If (v3_1 = 0 And vMassGame_Tables(kol4).vPlayer1BehindATable = 1) Or (v3_2 = 0 And vMassGame_Tables(kol4).vPlayer2BehindATable = 1) Then
                                             kolCycles = kolCycles + 1
@@ -764,7 +764,7 @@ EndIndentificator3:
                                             If vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P1 = 1 Then v3_1 = 1
                                         End If
                                         If vMassGame_Tables(kol4).vPlayer2BehindATable = 1 Then
-                                            If vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P1 = 1 Then v3_2 = 1
+                                            If vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P2 = 1 Then v3_2 = 1
                                         End If
                                         If (v3_1 = 0 And vMassGame_Tables(kol4).vPlayer1BehindATable = 1) Or (v3_2 = 0 And vMassGame_Tables(kol4).vPlayer2BehindATable = 1) Then
                                             kolCycles = kolCycles + 1
@@ -790,7 +790,7 @@ EndIndentificator3:
                                             If vMassGame_Tables(kol4).vFlagP2ReadyUpdated_P1 = 1 Then v3_1 = 1
                                         End If
                                         If vMassGame_Tables(kol4).vPlayer2BehindATable = 1 Then
-                                            If vMassGame_Tables(kol4).vFlagP2ReadyUpdated_P1 = 1 Then v3_2 = 1
+                                            If vMassGame_Tables(kol4).vFlagP2ReadyUpdated_P2 = 1 Then v3_2 = 1
                                         End If
                                         If (v3_1 = 0 And vMassGame_Tables(kol4).vPlayer1BehindATable = 1) Or (v3_2 = 0 And vMassGame_Tables(kol4).vPlayer2BehindATable = 1) Then
                                             kolCycles = kolCycles + 1
@@ -915,7 +915,7 @@ EndIndentificator3:
                                             If vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P1 = 1 Then v3_1 = 1
                                         End If
                                         If vMassGame_Tables(kol4).vPlayer2BehindATable = 1 Then
-                                            If vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P1 = 1 Then v3_2 = 1
+                                            If vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P2 = 1 Then v3_2 = 1
                                         End If
                                         If (v3_1 = 0 And vMassGame_Tables(kol4).vPlayer1BehindATable = 1) Or (v3_2 = 0 And vMassGame_Tables(kol4).vPlayer2BehindATable = 1) Then
                                             kolCycles = kolCycles + 1
@@ -940,7 +940,7 @@ EndIndentificator3:
                                             If vMassGame_Tables(kol4).vFlagP2ReadyUpdated_P1 = 1 Then v3_1 = 1
                                         End If
                                         If vMassGame_Tables(kol4).vPlayer2BehindATable = 1 Then
-                                            If vMassGame_Tables(kol4).vFlagP2ReadyUpdated_P1 = 1 Then v3_2 = 1
+                                            If vMassGame_Tables(kol4).vFlagP2ReadyUpdated_P2 = 1 Then v3_2 = 1
                                         End If
                                         If (v3_1 = 0 And vMassGame_Tables(kol4).vPlayer1BehindATable = 1) Or (v3_2 = 0 And vMassGame_Tables(kol4).vPlayer2BehindATable = 1) Then
                                             kolCycles = kolCycles + 1
@@ -1095,7 +1095,7 @@ TakeField:
                                             If vMassGame_Tables(kol4).vFlagUpdateButtonACourseAndTextBox_P1P2_P1 = 1 Then v3_1 = 1
                                         End If
                                         If vMassGame_Tables(kol4).vPlayer2BehindATable = 1 Then
-                                            If vMassGame_Tables(kol4).vFlagUpdateButtonACourseAndTextBox_P1P2_P1 = 1 Then v3_2 = 1
+                                            If vMassGame_Tables(kol4).vFlagUpdateButtonACourseAndTextBox_P1P2_P2 = 1 Then v3_2 = 1
                                         End If
                                         If (v3_1 = 0 And vMassGame_Tables(kol4).vPlayer1BehindATable = 1) Or (v3_2 = 0 And vMassGame_Tables(kol4).vPlayer2BehindATable = 1) Then
                                             kolCycles = kolCycles + 1
@@ -1521,6 +1521,8 @@ Indentificator9:
                                     Case 13
                                         gg = ch4.Substring(0, 1)
                                         If gg <> "+" And gg <> "0" Then GoTo End1
+                                        ' Only the side to move may move: "+" is player 1's symbol and "0" player 2's
+                                        If gg <> vMassGame_Tables(kol4).vSymbol1 Or fToLearnNumberOfPlayer(kol4, ch2.ToString(), kol1 + 1) <> If(gg = "+", 1, 2) Then GoTo End1
                                         a1 = ch4.Length - 2
                                         ch7 = ch4.Substring(2, a1) ' номер
                                         If q.fCheckInteger(ch7) = True Then a2 = Convert.ToInt32(ch7)
@@ -1569,7 +1571,7 @@ Indentificator9:
                                                 If vMassGame_Tables(kol4).vFlagUpdateButtonACourseAndTextBox_P1P2_P1 = 1 Then v3_1 = 1
                                             End If
                                             If vMassGame_Tables(kol4).vPlayer2BehindATable = 1 Then
-                                                If vMassGame_Tables(kol4).vFlagUpdateButtonACourseAndTextBox_P1P2_P1 = 1 Then v3_2 = 1
+                                                If vMassGame_Tables(kol4).vFlagUpdateButtonACourseAndTextBox_P1P2_P2 = 1 Then v3_2 = 1
                                             End If
                                             If (v3_1 = 0 And vMassGame_Tables(kol4).vPlayer1BehindATable = 1) Or (v3_2 = 0 And vMassGame_Tables(kol4).vPlayer2BehindATable = 1) Then
                                                 kolCycles = kolCycles + 1
@@ -1589,6 +1591,7 @@ Indentificator9:
                                         If fNumberOfThePlayer = 1 Then vMassGame_Tables(kol4).vFlagUpdateRecord_of_courses_P1 = 0
                                         If fNumberOfThePlayer = 2 Then vMassGame_Tables(kol4).vFlagUpdateRecord_of_courses_P2 = 0
                                         While 1 = 1
+                                            If kolCycles = vMaxNumCycles Or vStopThreads = 1 Then Exit Sub
                                             strAnswer1 = vMassGame_Tables(kol4).vGamePoleCreated.ToString()
                                             If strAnswer1 = "0" Then
                                                 Thread.Sleep(1000)
@@ -1771,11 +1774,13 @@ Indentificator9:
                                         End If
                                         fCountUpQuantityOfPlayersBehindATable(kol4)
                                     Case 34
-                                        If vMassGame_Tables(kol4).vGameBegun = 1 Then fGameIsFinished(kol4)
+                                        ' fGameIsFinished sets vGameBegun to 0, so the leaver's loss is rated by the value before it
+                                        Dim vGameBegun1 As Integer = vMassGame_Tables(kol4).vGameBegun
+                                        If vGameBegun1 = 1 Then fGameIsFinished(kol4)
                                         fCountUpQuantityOfPlayersBehindATable(kol4)
                                         ' Один из игроков вышел из-за стола
                                         If ch4 = "1" Then ' Конец игры и регистрация рейтинга
-                                            If vMassGame_Tables(kol4).vGameBegun = 1 Then fRatingChange(2, 2, kol4)
+                                            If vGameBegun1 = 1 Then fRatingChange(2, 2, kol4)
                                             vMassGame_Tables(kol4).vPlayer1_Mode = 0 '0 - Пусто, 1 - Человек, 2 - Комп
                                             vMassGame_Tables(kol4).vFileNameP1 = ""
                                             vMassGame_Tables(kol4).vP1Ready = 0
@@ -1833,7 +1838,7 @@ Indentificator9:
                                             End While
                                         End If
                                         If ch4 = "2" Then ' Конец игры и регистрация рейтинга
-                                            If vMassGame_Tables(kol4).vGameBegun = 1 Then fRatingChange(1, 2, kol4)
+                                            If vGameBegun1 = 1 Then fRatingChange(2, 1, kol4)
                                             vMassGame_Tables(kol4).vPlayer2_Mode = 0 '0 - Пусто, 1 - Человек, 2 - Комп
                                             vMassGame_Tables(kol4).vFileNameP2 = ""
                                             vMassGame_Tables(kol4).vP2Ready = 0
@@ -1971,8 +1976,10 @@ EndEntry2:
                     uu2 = -1
                     fAddPlayer(ch5, ch3, ch2.ToString(), kol1 + 1, uu1, uu2)
                     If uu1 <> 0 And uu2 <> -1 Then
-del:                    fSendMessageToClient("We_were_connected", uu1.ToString(), ch2.ToString(), kol1 + 1, 2)
+del:                    If kolCycles = vMaxNumCycles Or vStopThreads = 1 Then Exit Sub
+                        fSendMessageToClient("We_were_connected", uu1.ToString(), ch2.ToString(), kol1 + 1, 2)
                         Thread.Sleep(10000)
+                        kolCycles = kolCycles + 1
                         If vMass_PresenceToConnectClient(uu2) = 0 Then GoTo del
                     Else
                         fDelPlayer(ch5)
@@ -2051,7 +2058,7 @@ endP:
             End If
 End1:
         Catch ex As Exception
-
+            client2.Close()
         End Try
     End Sub
 
@@ -2748,7 +2755,7 @@ End1:
                         vMass_Presence(i) = 0
 
                         vMassThForClient(i).Abort()
-                        vMassListenerForClient(i).Stop()
+                        If Not (vMassListenerForClient(i) Is Nothing) Then vMassListenerForClient(i).Stop()
                         vMassListenerForClient(i) = Nothing
                         vMass_PortForClient(i) = -1
 

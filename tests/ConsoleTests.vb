@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Jobs 1 to 3: the built Server.exe started the README's way, in a network namespace whose
-''' loopback holds 127.0.0.2, its prompts answered.
+''' loopback holds 127.0.0.2 (or 127.0.0.1 alone), its prompts answered.
 ''' </summary>
 Public Class ConsoleTests
     Implements IDisposable
@@ -10,8 +10,8 @@ Public Class ConsoleTests
     Private ReadOnly vLines As New List(Of String)
     Private vRead As Integer
 
-    Private Sub fStart()
-        vProcess = Process.Start(New ProcessStartInfo("unshare", "--net sh -c ""ip link set lo up; ip addr add 127.0.0.2/8 dev lo; exec mono '" & GetType(myServer).Assembly.Location & "'""") With {
+    Private Sub fStart(Optional vSecondAddress As Boolean = True)
+        vProcess = Process.Start(New ProcessStartInfo("unshare", "--net sh -c ""ip link set lo up; " & If(vSecondAddress, "ip addr add 127.0.0.2/8 dev lo; ", "") & "exec mono '" & GetType(myServer).Assembly.Location & "'""") With {
             .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True})
         AddHandler vProcess.OutputDataReceived, Sub(s, e)
                                                     SyncLock vLines
@@ -65,6 +65,17 @@ Public Class ConsoleTests
     End Sub
 
     <Fact>
+    Public Sub DefaultSettings_OnAHostWithOneAddressServesThatOne()
+        fStart(False)
+        fAnswer("2")
+        fExpect("IP address: 127.0.0.1")
+        fExpect("The server is running.")
+        fAnswer("0")
+        fExpect("The server is stopped.")
+        fStopsAtAKey()
+    End Sub
+
+    <Fact>
     Public Sub OwnSettings_StartsAndRestarts()
         fStart()
         fAnswer("1")
@@ -86,13 +97,22 @@ Public Class ConsoleTests
     End Sub
 
     <Fact>
-    Public Sub Mistakes_EmptyNameEndsAtOnceAndOtherMenuAnswerStartsNothing()
+    Public Sub Mistakes_EmptyNameOrNoNumberEndsAtOnceAndOtherMenuAnswerStartsNothing()
         fStart()
         fAnswer("1")
         fExpect("Enter the name of the server:")
         fAnswer("")
         Assert.True(vProcess.WaitForExit(30000))
         Assert.DoesNotContain("Press any key to exit.", vLines)
+
+        fStart()
+        fAnswer("1")
+        fExpect("Enter the name of the server:")
+        fAnswer("My server")
+        fExpect("Enter the maximum number of players:")
+        fAnswer("ten")
+        Assert.True(vProcess.WaitForExit(30000))
+        Assert.Equal(0, vProcess.ExitCode)
 
         fStart()
         fAnswer("3")

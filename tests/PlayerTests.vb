@@ -22,6 +22,18 @@ Public Class PlayerTests
     End Sub
 
     <Fact>
+    Public Sub Connect_StopsAskingAClientThatNeverConfirms()
+        vServer.vMaxNumCycles = 1
+        Using vAlice = fClient(1)
+            vAlice.vUnanswered = {"We_were_connected"}
+            vAlice.fSend("Connect_to_server", "_PlayerNickname_Alice_Key_k1")
+            vAlice.fWait("We_were_connected")
+            Thread.Sleep(15000)
+            Assert.False(vAlice.fHas("We_were_connected"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Leaving_RemovesPlayerAndFreesNickname()
         Using vAlice = fClient(1)
             vAlice.fSend("You_are_present", "")

@@ -88,6 +88,8 @@ Public Class TableTests
         fStartGame()
         fMoves(vAlice, 108)
         vBob.fField("Set_symbol_in_data_pole", "0:108")
+        vAlice.fField("Set_symbol_in_data_pole", "+:0")
+        vAlice.fField("Set_symbol_in_data_pole", "0:1")
         Thread.Sleep(1000)
         Assert.Equal("+"c, vServer.vMassGame_Tables(0).vpole1(7, 3))
         Assert.Equal(2, vServer.vMassGame_Tables(0).vCourseNumber)
@@ -99,6 +101,20 @@ Public Class TableTests
         Assert.Equal({"Alice 1510", "Carol 1600", "Bob 1490"}, IO.File.ReadAllLines("Rating.txt"))
         Assert.Equal("Bob", vServer.vMassGame_Tables(0).fGetName_Player_1())
         Assert.Equal(vAlice.vPort, vServer.vMassGame_Tables(0).vPort_P2)
+    End Sub
+
+    <Fact>
+    Public Sub Moves_StopSendingTheBoardToAPlayerThatNeverTakesIt()
+        fSeatBoth(15, 40, 0)
+        fStartGame()
+        vServer.vMaxNumCycles = 4
+        vBob.vUnanswered = {"Get_data_pole"}
+        vAlice.fField("Set_symbol_in_data_pole", "+:0")
+        vBob.fWait("Get_data_pole")
+        Thread.Sleep(10000)
+        vBob.fClear()
+        Thread.Sleep(5000)
+        Assert.False(vBob.fHas("Get_data_pole"))
     End Sub
 
     <Fact>
@@ -170,7 +186,9 @@ Public Class TableTests
     <Fact>
     Public Sub LeavingAndClosing_EmptyTablesGo()
         fSeatBoth(15, 40, 0)
+        fStartGame()
         vBob.fField("Player_left_because_of_a_table_Player", "2")
+        Assert.Contains("_NewNumRatingP1_1510_", vAlice.fWait("Statistics"))
         vAlice.fWait("Player2BehindATable", "0")
         vAlice.fField("Player_left_because_of_a_table_Player", "1")
         For k = 1 To 90

@@ -16,6 +16,8 @@ Public Class TestClient
     Public ReadOnly vPort As Integer
     Public vTable As Integer
     Public vAnswersPresence As Boolean = True
+    ' Names of the messages that this client leaves unanswered
+    Public vUnanswered As String() = {}
     Private ReadOnly vServerPort As Integer
     Private ReadOnly vListener As TcpListener
     Private ReadOnly vMessages As New List(Of KeyValuePair(Of String, String))
@@ -53,6 +55,7 @@ Public Class TestClient
             SyncLock vMessages
                 vMessages.Add(New KeyValuePair(Of String, String)(vName, vValue))
             End SyncLock
+            If Array.IndexOf(vUnanswered, vName) >= 0 Then Continue While
             Select Case vName
                 Case "Check_on_presence"
                     If vAnswersPresence Then fSend("I_am_present", "")
