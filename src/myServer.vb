@@ -661,13 +661,13 @@ EndIndentificator3:
                 If j3 = 1 Then GoTo Indentificator3
 
                 If v9 = 1 Then
-                    ' 1) Проверяем тип вопроса
-                    ' 2) Находим номер столика указанного в сообщении, копируем в ПЕРЕМЕННУЮ
-                    ' 3) Определяем номер игрока по адресу
-                    ' 4) Выводим интересующие переменные
+                    ' Проверяем тип вопроса
+                    ' Находим номер столика указанного в сообщении, копируем в ПЕРЕМЕННУЮ
+                    ' Определяем номер игрока по адресу
+                    ' Выводим интересующие переменные
 
                     kol4 = kol5
-                    fNumberOfThePlayer = fToLearnNumberOfPlayer(kol4, ch2.ToString(), kol1 + 1) ' 3)
+                    fNumberOfThePlayer = fToLearnNumberOfPlayer(kol4, ch2.ToString(), kol1 + 1)
                     fNumTypeSend = -1
                     strAnswer1 = ""
                     If Not (vMassGame_Tables Is Nothing) Then
@@ -695,7 +695,7 @@ EndIndentificator3:
                                     fNumTypeSend = 1
                                 Case 7
                                     'Check_up_Ready_for_a_game
-                                    vMassGame_Tables(kol4).vP1Ready = 1 ' 7)
+                                    vMassGame_Tables(kol4).vP1Ready = 1
                                     fCheckGameBegun(kol4)
                                     vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P1 = 0
                                     vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P2 = 0
@@ -747,7 +747,7 @@ EndIndentificator3:
                                         End If
                                     End While
                                 Case 9
-                                    vMassGame_Tables(kol4).vP1Ready = 0 ' 9)
+                                    vMassGame_Tables(kol4).vP1Ready = 0
                                     fCheckGameBegun(kol4)
                                     vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P1 = 0
                                     vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P2 = 0
@@ -800,7 +800,7 @@ EndIndentificator3:
                                     End While
                                 Case 11
                                     'Check_up_begin_new_game
-                                    vMassGame_Tables(kol4).dNowGame() ' 11)
+                                    vMassGame_Tables(kol4).dNowGame()
                                     vMassGame_Tables(kol4).vFlagUpdateGameIsFinished_P1 = 0
                                     vMassGame_Tables(kol4).vFlagUpdateGameIsFinished_P2 = 0
                                     v3_1 = 0
@@ -898,7 +898,7 @@ EndIndentificator3:
                                         End If
                                     End While
 
-                                    vMassGame_Tables(kol4).vP1Ready = 0 ' 9)
+                                    vMassGame_Tables(kol4).vP1Ready = 0
                                     fCheckGameBegun(kol4)
                                     vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P1 = 0
                                     vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P2 = 0
@@ -1531,11 +1531,11 @@ Indentificator9:
                                         kol7 = q.i
                                         If CStr(vMassGame_Tables(kol4).vpole1(kol6, kol7)) <> "." Then GoTo End1
 
-                                        vMassGame_Tables(kol4).vpole1(kol6, kol7) = gg  ' 01)
-                                        vMassGame_Tables(kol9).vLastCourse = a2    ' 02)
-                                        vMassGame_Tables(kol4).vRecordOfCourses += vMassGame_Tables(kol4).vCourseNumber.ToString() + ". " + gg + " (" + a2.ToString() + ")" + vbCrLf    ' 4)
-                                        vMassGame_Tables(kol4).vCourseNumber += 1    ' 5
-                                        If vMassGame_Tables(kol4).vSymbol1 = "+" Then  ' 6) Меняем символ текущего хода
+                                        vMassGame_Tables(kol4).vpole1(kol6, kol7) = gg
+                                        vMassGame_Tables(kol9).vLastCourse = a2
+                                        vMassGame_Tables(kol4).vRecordOfCourses += vMassGame_Tables(kol4).vCourseNumber.ToString() + ". " + gg + " (" + a2.ToString() + ")" + vbCrLf
+                                        vMassGame_Tables(kol4).vCourseNumber += 1
+                                        If vMassGame_Tables(kol4).vSymbol1 = "+" Then  ' Меняем символ текущего хода
                                             vMassGame_Tables(kol4).vSymbol1 = "0"
                                         Else
                                             vMassGame_Tables(kol4).vSymbol1 = "+"
@@ -1562,7 +1562,7 @@ Indentificator9:
                                         v3_2 = 0
                                         While 1 = 1
                                             If kolCycles = vMaxNumCycles Or vStopThreads = 1 Then Exit Sub
-                                            strAnswer1 = vMassGame_Tables(kol4).vSymbol1           ' 7)
+                                            strAnswer1 = vMassGame_Tables(kol4).vSymbol1
                                             ch6 = "Symbol1"
                                             fMessagesToClients(ch6, strAnswer1, kol4, v3_1, v3_2, 2)
                                             Thread.Sleep(400)
@@ -1685,12 +1685,12 @@ Indentificator9:
                                         End While
 
                                         If vMassGame_Tables(kol4).vCourseNumber = Math.Pow(vMassGame_Tables(kol4).fGetSize_Pole(), 2) + 1 Then
-                                            fGameIsFinished(kol4) ' 10_1)
-                                            fRatingChange(1, 0, kol4) ' 10_2)
+                                            fGameIsFinished(kol4)
+                                            fRatingChange(1, 0, kol4)
                                             vMassGame_Tables(kol4).fTurnChange(kol4)
                                         End If
                                         If vMassGame_Tables(kol4).fLine5_main() = True Then
-                                            fGameIsFinished(kol4) ' 10_1)
+                                            fGameIsFinished(kol4)
                                             fRatingChange(2, vMassGame_Tables(kol4).vWin, kol4)
                                             vMassGame_Tables(kol4).fTurnChange(kol4)
                                         End If
@@ -1738,14 +1738,14 @@ Indentificator9:
                                         gg = ch4
                                         ch6 = "Drawn_game_is_accepted"
                                         fMessageSending(gg, ch6, kol4)
-                                        fGameIsFinished(kol4) ' 10_1)
-                                        fRatingChange(1, 0, kol4) ' 10_2)
+                                        fGameIsFinished(kol4)
+                                        fRatingChange(1, 0, kol4)
                                         vMassGame_Tables(kol4).fTurnChange(kol4)
                                     Case 26 ' Сдался ' Уведомляем другого игрока
                                         gg = ch4
                                         ch6 = "Opponent_has_surrendered"
                                         fMessageSending(gg, ch6, kol4)
-                                        fGameIsFinished(kol4) ' 10_1)
+                                        fGameIsFinished(kol4)
                                         If gg = "1" Then fRatingChange(2, 2, kol4)
                                         If gg = "2" Then fRatingChange(2, 1, kol4)
                                         vMassGame_Tables(kol4).fTurnChange(kol4)
@@ -1784,11 +1784,11 @@ Indentificator9:
                                             vMassGame_Tables(kol4).vPlayer1_Mode = 0 '0 - Пусто, 1 - Человек, 2 - Комп
                                             vMassGame_Tables(kol4).vFileNameP1 = ""
                                             vMassGame_Tables(kol4).vP1Ready = 0
-                                            vMassGame_Tables(kol4).fSetName_Player_1("", vFlagError)  ' 5
+                                            vMassGame_Tables(kol4).fSetName_Player_1("", vFlagError)
                                             vMassGame_Tables(kol4).vPlayer1BehindATable = 0
                                             vMassGame_Tables(kol4).vIP_address_P1 = Nothing
-                                            vMassGame_Tables(kol4).vPort_P1 = -1 ' 4
-                                            vMassGame_Tables(kol4).fSetFlagP1(0, p)  ' 0
+                                            vMassGame_Tables(kol4).vPort_P1 = -1
+                                            vMassGame_Tables(kol4).fSetFlagP1(0, p)
                                             vMassGame_Tables(kol4).vFlagUpdatePlayer1BehindATable_P1 = 0
                                             vMassGame_Tables(kol4).vFlagUpdatePlayer1BehindATable_P2 = 0
                                             v3_1 = 0
@@ -1842,11 +1842,11 @@ Indentificator9:
                                             vMassGame_Tables(kol4).vPlayer2_Mode = 0 '0 - Пусто, 1 - Человек, 2 - Комп
                                             vMassGame_Tables(kol4).vFileNameP2 = ""
                                             vMassGame_Tables(kol4).vP2Ready = 0
-                                            vMassGame_Tables(kol4).fSetName_Player_2("", vFlagError)  ' 7
+                                            vMassGame_Tables(kol4).fSetName_Player_2("", vFlagError)
                                             vMassGame_Tables(kol4).vPlayer2BehindATable = 0
                                             vMassGame_Tables(kol4).vIP_address_P2 = Nothing
-                                            vMassGame_Tables(kol4).vPort_P2 = -1 ' 6
-                                            vMassGame_Tables(kol4).fSetFlagP2(0, p)  ' 0
+                                            vMassGame_Tables(kol4).vPort_P2 = -1
+                                            vMassGame_Tables(kol4).fSetFlagP2(0, p)
                                             vMassGame_Tables(kol4).vFlagUpdatePlayer2BehindATable_P1 = 0
                                             vMassGame_Tables(kol4).vFlagUpdatePlayer2BehindATable_P2 = 0
                                             v3_1 = 0
@@ -1965,9 +1965,9 @@ EndEntry2:
                 If v9 > 0 Or f1 = 1 Then GoTo Entry2
                 v9 = 0
                 f1 = 0
-                ' 2) Проверяем, нет ли совпадений ника и ключа
-                ' 3) Если нет, добавляем игрока и выдаем ему порт
-                ' 4) Ждем подтверждения подключения от клиента
+                ' Проверяем, нет ли совпадений ника и ключа
+                ' Если нет, добавляем игрока и выдаем ему порт
+                ' Ждем подтверждения подключения от клиента
 
                 If fCheckNickName(ch5) = True Then v9 = 1 Else fSendMessageToClient("Nickname_it_is_occupied", "", ch2.ToString(), kol1 + 1, 0)
                 If fCheckKey(ch3) = True Then f1 = 1 Else fSendMessageToClient("Key_is_occupied", "", ch2.ToString(), kol1 + 1, 0)
@@ -2456,11 +2456,11 @@ End1:
         Next
         vMassGame_Tables(vNum_Selected_GT_1) = New myGame_Table()
         If vMassGame_Tables(vNum_Selected_GT_1) Is Nothing Then Exit Sub
-        vMassGame_Tables(vNum_Selected_GT_1).fSetSize_Pole(vSize_Pole_1, vFlagError) ' 1)Размер поля
-        vMassGame_Tables(vNum_Selected_GT_1).fSetTime_To_Hod(vTime_To_Hod, vFlagError) ' 2)Время на ход
-        vMassGame_Tables(vNum_Selected_GT_1).fSetSymbol_Player_HOST(vSymbol, vFlagError) ' 3)Какими символами играют
-        vMassGame_Tables(vNum_Selected_GT_1).fSetTurnChange(vTurnChange, vFlagError) ' 4)Смена очередности хода
-        If vName_Player_HOST.Length > 0 Then  '# 5 ###
+        vMassGame_Tables(vNum_Selected_GT_1).fSetSize_Pole(vSize_Pole_1, vFlagError) ' Размер поля
+        vMassGame_Tables(vNum_Selected_GT_1).fSetTime_To_Hod(vTime_To_Hod, vFlagError) ' Время на ход
+        vMassGame_Tables(vNum_Selected_GT_1).fSetSymbol_Player_HOST(vSymbol, vFlagError) ' Какими символами играют
+        vMassGame_Tables(vNum_Selected_GT_1).fSetTurnChange(vTurnChange, vFlagError) ' Смена очередности хода
+        If vName_Player_HOST.Length > 0 Then
             If vMassGame_Tables(vNum_Selected_GT_1).fGetSymbol_Player_HOST() = "+" Then
                 vMassGame_Tables(vNum_Selected_GT_1).fSetName_Player_1(vName_Player_HOST, vFlagError)
                 vMassGame_Tables(vNum_Selected_GT_1).fSetFlagP1(1, vFlagError)
@@ -2470,15 +2470,15 @@ End1:
                 vMassGame_Tables(vNum_Selected_GT_1).fSetFlagP2(1, vFlagError)
             End If
         End If
-        vMassGame_Tables(vNum_Selected_GT_1).fSetMax_Num_Players(2, vFlagError) ' 6)Максимально возможное колл. игроков(2)
-        vMassGame_Tables(vNum_Selected_GT_1).fSetName_GT("Игровой стол №" + vNum_Selected_GT_1.ToString(), vFlagError) ' 7)Имя игрового Стола
+        vMassGame_Tables(vNum_Selected_GT_1).fSetMax_Num_Players(2, vFlagError) ' Максимально возможное колл. игроков(2)
+        vMassGame_Tables(vNum_Selected_GT_1).fSetName_GT("Игровой стол №" + vNum_Selected_GT_1.ToString(), vFlagError) ' Имя игрового Стола
         Dim i1 As Integer
         i1 = 0
         If vMassGame_Tables(vNum_Selected_GT_1).fGetName_Player_1() IsNot Nothing Then i1 = i1 + 1
         If vMassGame_Tables(vNum_Selected_GT_1).fGetName_Player_2() IsNot Nothing Then i1 = i1 + 1
 
-        vMassGame_Tables(vNum_Selected_GT_1).fSetNum_Players(i1, vFlagError) ' 8)Количество игроков
-        vMassGame_Tables(vNum_Selected_GT_1).vID = vNum_Selected_GT_1 ' 10)
+        vMassGame_Tables(vNum_Selected_GT_1).fSetNum_Players(i1, vFlagError) ' Количество игроков
+        vMassGame_Tables(vNum_Selected_GT_1).vID = vNum_Selected_GT_1
     End Sub
 
     Private Sub fMessageSending(vStr_3 As String, vStr_1 As String, vNum_Selected_GT As Integer)
