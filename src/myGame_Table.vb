@@ -347,10 +347,6 @@ Metka1:
 
     ' фунция устанавливает таймер полной  игры
     Public Sub fSetTimer()
-        If vTimer1 IsNot Nothing Then
-            vTimer1 = Nothing
-        End If
-
         ' Ticks every 1500 ms, so vGameTime counts 1.5-second units; 40 ticks is 60 seconds.
         vTimer1 = New System.Timers.Timer(1500)
 
@@ -396,10 +392,6 @@ Metka1:
 
     ' фунция устанавливает таймер для каждого игрока
     Public Sub fSetTimer2()
-        If vTimer2 IsNot Nothing Then
-            vTimer2 = Nothing
-        End If
-
         vTimer2 = New System.Timers.Timer(1500)
 
 
@@ -577,8 +569,6 @@ Metka1:
         If vWho = 1 Then '1 - кто проиграл время. 2 - кому оставшемуся выйгрышному
 
 
-            vIP_address_P1 = vIP_address_P1
-            vPort_P1 = vPort_P1
             If vIP_address_P1 IsNot Nothing Then
 
                 myGlobalDataHOST.vServer.fSendMessageToClient("At_you_time_has_ended", "", vIP_address_P1.ToString, vPort_P1, 1)
@@ -588,8 +578,6 @@ Metka1:
 
         Else
 
-            vIP_address_P2 = vIP_address_P2
-            vPort_P2 = vPort_P2
             If vIP_address_P2 IsNot Nothing Then
 
                 myGlobalDataHOST.vServer.fSendMessageToClient("At_you_time_has_ended", "", vIP_address_P2.ToString, vPort_P2, 1)
@@ -602,8 +590,6 @@ Metka1:
         If vWho2 = 1 Then '1 - кто проиграл время. 2 - кому оставшемуся выйгрышному
 
 
-            vIP_address_P1 = vIP_address_P1
-            vPort_P1 = vPort_P1
             If vIP_address_P1 IsNot Nothing Then
 
                 myGlobalDataHOST.vServer.fSendMessageToClient("At_the_opponent_time_has_ended", "", vIP_address_P1.ToString, vPort_P1, 1)
@@ -613,8 +599,6 @@ Metka1:
 
         Else
 
-            vIP_address_P2 = vIP_address_P2
-            vPort_P2 = vPort_P2
             If vIP_address_P2 IsNot Nothing Then
 
                 myGlobalDataHOST.vServer.fSendMessageToClient("At_the_opponent_time_has_ended", "", vIP_address_P2.ToString, vPort_P2, 1)

@@ -196,7 +196,6 @@ CheckTable:
 
     Public Sub fInitTh4()
         Try
-            vTh4 = Nothing
             vTh4 = New Thread(AddressOf fCheckOfTables)
             vTh4.Start()
         Catch ex As Exception
@@ -206,7 +205,6 @@ CheckTable:
 
     Public Sub fInitTh3()
         Try
-            vTh3 = Nothing
             vTh3 = New Thread(AddressOf fCheckOfPlayers)
             vTh3.Start()
         Catch ex As Exception
@@ -285,8 +283,7 @@ CheckTable:
         If vTcpListener Is Nothing Then Exit Sub
         While True
             Try
-                Dim myth2 As Object
-                myth2 = New Thread(AddressOf fClient)
+                Dim myth2 As New Thread(AddressOf fClient)
                 myth2.Start(vTcpListener.AcceptTcpClient()) ' получение подключения в новом потоке и получение файла
             Catch ex As Exception
                 If ex.Message = "Не удается прочитать данные из транспортного соединения: Удаленный хост принудительно разорвал существующее подключение." Then
@@ -328,14 +325,10 @@ CheckTable:
         End If
 
         If vType = 1 Then
-            Dim vStr As String = ""
-            vStr = vMessage1
-            vMessage3 = vMessage3 + vStr.Length.ToString() + "_" + vStr + ";"
+            vMessage3 = vMessage1.Length.ToString() + "_" + vMessage1 + ";"
         End If
         If vType = 2 Then
-            Dim vStr As String = ""
-            vStr = vMessage1
-            vMessage3 = vStr.Length.ToString() + "_" + vStr + "_" + vMessage2 + ";"
+            vMessage3 = vMessage1.Length.ToString() + "_" + vMessage1 + "_" + vMessage2 + ";"
         End If
 
         q.fSignal(vIP_Client, vPort_Client, vMessage3)
@@ -349,14 +342,10 @@ CheckTable:
         vMessage3 = ""
 
         If vType = 3 Then
-            Dim vStr As String = ""
-            vStr = vMessage1
-            vMessage3 = vStr.Length.ToString() + "_" + vStr + "_" + vMessage2 + ";"
+            vMessage3 = vMessage1.Length.ToString() + "_" + vMessage1 + "_" + vMessage2 + ";"
         End If
         If vType = 4 Then
-            Dim vStr As String = ""
-            vStr = vMessage1
-            vMessage3 = vStr.Length.ToString() + "_" + vStr + ";"
+            vMessage3 = vMessage1.Length.ToString() + "_" + vMessage1 + ";"
         End If
         If vType = 5 Then ' Вполне возможно что при этом варианте ("5") ничего не получится
             vMessage3 = vMessage1
@@ -370,7 +359,6 @@ CheckTable:
             Dim kol As Integer
             Dim strRequest As String
 
-            Dim i As Integer
             Dim bytes_read As Integer
 
             Dim mass1(3) As Byte ' mass1 - длина
@@ -402,8 +390,8 @@ CheckTable:
             Dim ch2 As IPAddress
             Dim strAnswer1 As String
             Dim ch4, ch6 As String
-            Dim Poz1, j1, j2, j3, a1, kol1, kol2, kol3 As Integer
-            Dim fNumberOfThePlayer, v9, kol4, kol5, kol6, kol7, kol8, kol9, fNumTypeSend As Integer
+            Dim Poz1, j1, j2, j3, a1, kol1, kol2 As Integer
+            Dim fNumberOfThePlayer, v9, kol4, kol5, kol6, kol7, kol8, fNumTypeSend As Integer
             Dim v3_1, v3_2, Size_Pole_1, f1, f2, f4, f5, a2, portnumber1, vNumClient, uu1, uu2, p As Integer
             Dim an1, Chat_Nickname1, vPlayer_Nickname, gg, ch3, ch5, ch7 As String
             Dim a3 As IPAddress
@@ -411,14 +399,11 @@ CheckTable:
             kolCycles = 0
             ch2 = Nothing
             strAnswer1 = ""
-            ch6 = ""
             ch6 = strRequest
-            Poz1 = -1
             j2 = 0
             j3 = 0
             Poz1 = 0
             a1 = 0
-            kol3 = 0
             kol2 = 0
             ' Определяем IP-адрес (ch2)
             For j1 = 0 To ch6.Length - 1
@@ -971,7 +956,7 @@ EndIndentificator3:
                                         End If
                                     End While
                                 Case 12
-                                    Size_Pole_1 = CInt(vMassGame_Tables(kol4).fGetSize_Pole().ToString())
+                                    Size_Pole_1 = vMassGame_Tables(kol4).fGetSize_Pole()
                                     strAnswer1 = "Size_pole_" + Size_Pole_1.ToString() + "_Symbols_pole_"
                                     For f2 = 0 To Size_Pole_1 - 1
                                         For j1 = 0 To Size_Pole_1 - 1
@@ -1040,7 +1025,7 @@ TakeField:
                                     v3_2 = 0
                                     While 1 = 1
                                         If kolCycles = vMaxNumCycles Or vStopThreads = 1 Then Exit Sub
-                                        Size_Pole_1 = CInt(vMassGame_Tables(kol4).fGetSize_Pole().ToString())
+                                        Size_Pole_1 = vMassGame_Tables(kol4).fGetSize_Pole()
                                         strAnswer1 = "Size_pole_" + Size_Pole_1.ToString() + "_Symbols_pole_"
                                         For f2 = 0 To Size_Pole_1 - 1
                                             For j1 = 0 To Size_Pole_1 - 1
@@ -1141,8 +1126,7 @@ TakeField:
                         ch4 = ch6.Substring(kol2, Poz1)
 
                         If q.fCheckInteger(ch4) = True Then
-                            kol9 = Convert.ToInt32(ch4) 'номер столика
-                            kol4 = kol9
+                            kol4 = Convert.ToInt32(ch4) 'номер столика
                         End If
                         Exit For
                     End If
@@ -1529,10 +1513,10 @@ Indentificator9:
                                         q.fRez_N(vMassGame_Tables(kol4).fGetSize_Pole(), a2)
                                         kol6 = q.j
                                         kol7 = q.i
-                                        If CStr(vMassGame_Tables(kol4).vpole1(kol6, kol7)) <> "." Then GoTo End1
+                                        If vMassGame_Tables(kol4).vpole1(kol6, kol7) <> "." Then GoTo End1
 
                                         vMassGame_Tables(kol4).vpole1(kol6, kol7) = gg
-                                        vMassGame_Tables(kol9).vLastCourse = a2
+                                        vMassGame_Tables(kol4).vLastCourse = a2
                                         vMassGame_Tables(kol4).vRecordOfCourses += vMassGame_Tables(kol4).vCourseNumber.ToString() + ". " + gg + " (" + a2.ToString() + ")" + vbCrLf
                                         vMassGame_Tables(kol4).vCourseNumber += 1
                                         If vMassGame_Tables(kol4).vSymbol1 = "+" Then  ' Меняем символ текущего хода
@@ -1602,7 +1586,7 @@ Indentificator9:
                                             fSendMessageToClient(ch6, strAnswer1, a3.ToString(), portnumber1, 2)
                                             Thread.Sleep(200)
 
-                                            Size_Pole_1 = CInt(vMassGame_Tables(kol4).fGetSize_Pole().ToString())
+                                            Size_Pole_1 = vMassGame_Tables(kol4).fGetSize_Pole()
                                             strAnswer1 = "Size_pole_" + Size_Pole_1.ToString() + "_Symbols_pole_"
                                             For f4 = 0 To Size_Pole_1 - 1
                                                 For f5 = 0 To Size_Pole_1 - 1
@@ -1758,7 +1742,6 @@ Indentificator9:
                                     Case 30
                                         If q.fCheckInteger(ch4) = True Then
                                             vMassGame_Tables(kol4).vPlayer1BehindATable = Convert.ToInt32(ch4)
-                                            fNumTypeSend = 1
                                             strAnswer1 = vMassGame_Tables(kol4).vPlayer1BehindATable.ToString()
                                             ch6 = "Player1BehindATable"
                                             fNumTypeSend = 1
@@ -1767,7 +1750,6 @@ Indentificator9:
                                     Case 31
                                         If q.fCheckInteger(ch4) = True Then
                                             vMassGame_Tables(kol4).vPlayer2BehindATable = Convert.ToInt32(ch4)
-                                            fNumTypeSend = 1
                                             strAnswer1 = vMassGame_Tables(kol4).vPlayer2BehindATable.ToString()
                                             ch6 = "Player2BehindATable"
                                             fNumTypeSend = 1
@@ -2132,7 +2114,6 @@ End1:
 
     Public Sub fRatingChange(vFlag1 As Integer, vWin1 As Integer, vNum_Selected_GT As Integer) ' Изменение рейтинга
         ' Рейтинг белых и черных
-        Dim fff As New myFunction ' myFunction
 
         ' vFlag1 = 1(Ничья игроков) 2(Выигрыш одного и проигрыш другого)
         If vFlag1 <= 0 Then Exit Sub
@@ -2203,7 +2184,7 @@ End1:
                                 End If
 
                                 If vEmpty = 0 Then
-                                    If fff.fCheckInteger(dd3) = True Then
+                                    If q.fCheckInteger(dd3) = True Then
                                         If dd2 = NickName1 Then ' Число
                                             exp1 = Convert.ToInt32(dd3)
                                             a1_1 = i_1
@@ -2293,7 +2274,6 @@ End1:
             If File.Exists(fName) = False Then
                 file_exist = 1
             Else
-                reader = Nothing
                 reader = File.OpenText(fName)
                 If Not (reader Is Nothing) Then
                     i_1 = 0
@@ -2439,9 +2419,7 @@ End1:
             vMassGame_Tables(vNum_Selected_GT).vGameBegun = 0
             ch6 = "0"
         End If
-        Dim myStr As String
-        myStr = "GameBegun"
-        fSendMessageToClient(myStr, ch6, CStr(vNum_Selected_GT), 3)
+        fSendMessageToClient("GameBegun", ch6, CStr(vNum_Selected_GT), 3)
     End Sub
 
     Public Sub fCreate_Game_Table(vSize_Pole_1 As Integer, vTime_To_Hod As Integer, vSymbol As String, vTurnChange As Integer, vName_Player_HOST As String, ByRef vNum_Selected_GT_1 As Integer)
