@@ -391,7 +391,7 @@ CheckTable:
             Dim strAnswer1 As String
             Dim ch4, ch6 As String
             Dim Poz1, j1, j2, j3, a1, kol1, kol2 As Integer
-            Dim fNumberOfThePlayer, v9, kol4, kol5, kol6, kol7, kol8, fNumTypeSend As Integer
+            Dim vNumberOfThePlayer, v9, kol4, kol5, kol6, kol7, kol8, vNumTypeSend As Integer
             Dim v3_1, v3_2, Size_Pole_1, f1, f2, f4, f5, a2, portnumber1, vNumClient, uu1, uu2, p As Integer
             Dim an1, Chat_Nickname1, vPlayer_Nickname, gg, ch3, ch5, ch7 As String
             Dim a3 As IPAddress
@@ -652,8 +652,8 @@ EndIndentificator3:
                     ' Выводим интересующие переменные
 
                     kol4 = kol5
-                    fNumberOfThePlayer = fToLearnNumberOfPlayer(kol4, ch2.ToString(), kol1 + 1)
-                    fNumTypeSend = -1
+                    vNumberOfThePlayer = fToLearnNumberOfPlayer(kol4, ch2.ToString(), kol1 + 1)
+                    vNumTypeSend = -1
                     strAnswer1 = ""
                     If Not (vMassGame_Tables Is Nothing) Then
                         If Not (vMassGame_Tables(kol4) Is Nothing) Then
@@ -661,23 +661,23 @@ EndIndentificator3:
                                 Case 2
                                     If (vMassGame_Tables(kol4).fGetFlagP1() <> 0) Then strAnswer1 = vMassGame_Tables(kol4).fGetName_Player_1()
                                     ch6 = "NickName_Player1"
-                                    fNumTypeSend = 0
+                                    vNumTypeSend = 0
                                 Case 3
                                     If vMassGame_Tables(kol4).fGetFlagP2() <> 0 Then strAnswer1 = vMassGame_Tables(kol4).fGetName_Player_2()
                                     ch6 = "NickName_Player2"
-                                    fNumTypeSend = 0
+                                    vNumTypeSend = 0
                                 Case 4
                                     strAnswer1 = vMassGame_Tables(kol4).vFileNameP1
                                     ch6 = "FileName_Player1"
-                                    fNumTypeSend = 0
+                                    vNumTypeSend = 0
                                 Case 5
                                     strAnswer1 = vMassGame_Tables(kol4).vFileNameP2
                                     ch6 = "FileName_Player2"
-                                    fNumTypeSend = 0
+                                    vNumTypeSend = 0
                                 Case 6
                                     strAnswer1 = vMassGame_Tables(kol4).fGetSymbol_Player_HOST()
                                     ch6 = "Symbol_HOST"
-                                    fNumTypeSend = 1
+                                    vNumTypeSend = 1
                                 Case 7
                                     'Check_up_Ready_for_a_game
                                     vMassGame_Tables(kol4).vP1Ready = 1
@@ -964,7 +964,7 @@ EndIndentificator3:
                                         Next
                                     Next
                                     ch6 = "Get_data_pole"
-                                    fNumTypeSend = 0
+                                    vNumTypeSend = 0
                                 Case 16 ' Close_game_table
                                     vMassGame_Tables(kol4) = Nothing
                                     fCountingGameTables()
@@ -973,7 +973,7 @@ EndIndentificator3:
                                 Case 19
                                     strAnswer1 = vMassGame_Tables(kol4).vGameTime.ToString()
                                     ch6 = "GameTime"
-                                    fNumTypeSend = 1
+                                    vNumTypeSend = 1
                                     Thread.Sleep(1500)
                                 Case 23
                                     fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagModsPlayer1IsUpdated_P1, vMassGame_Tables(kol4).vFlagModsPlayer1IsUpdated_P2, ch2.ToString(), kol1 + 1)
@@ -992,8 +992,8 @@ EndIndentificator3:
                                 Case 31
                                     fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateBeginNewGame_P1, vMassGame_Tables(kol4).vFlagUpdateBeginNewGame_P2, ch2.ToString(), kol1 + 1)
                                 Case 32
-                                    If fNumberOfThePlayer = 1 Then vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P1 = 0
-                                    If fNumberOfThePlayer = 2 Then vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P2 = 0
+                                    If vNumberOfThePlayer = 1 Then vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P1 = 0
+                                    If vNumberOfThePlayer = 2 Then vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P2 = 0
                                     v3_1 = 0
                                     v3_2 = 0
 TakeField:
@@ -1009,18 +1009,18 @@ TakeField:
                                     Thread.Sleep(200)
                                     If fCheckOnTablePresenceOnAServer(kol4) = True Then
                                         If vMassGame_Tables(kol4).vPlayer1BehindATable = 1 Then
-                                            If fNumberOfThePlayer = 1 And vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P1 = 1 Then v3_1 = 1
+                                            If vNumberOfThePlayer = 1 And vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P1 = 1 Then v3_1 = 1
                                         End If
                                         If vMassGame_Tables(kol4).vPlayer2BehindATable = 1 Then
-                                            If fNumberOfThePlayer = 2 And vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P2 = 1 Then v3_2 = 1
+                                            If vNumberOfThePlayer = 2 And vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P2 = 1 Then v3_2 = 1
                                         End If
                                         If v3_1 = 0 And v3_2 = 0 Then
                                             kolCycles = kolCycles + 1
                                             GoTo TakeField
                                         End If
                                     End If
-                                    If fNumberOfThePlayer = 1 Then vMassGame_Tables(kol4).vFlagUpdatePole_P1 = 0
-                                    If fNumberOfThePlayer = 2 Then vMassGame_Tables(kol4).vFlagUpdatePole_P2 = 0
+                                    If vNumberOfThePlayer = 1 Then vMassGame_Tables(kol4).vFlagUpdatePole_P1 = 0
+                                    If vNumberOfThePlayer = 2 Then vMassGame_Tables(kol4).vFlagUpdatePole_P2 = 0
                                     v3_1 = 0
                                     v3_2 = 0
                                     While 1 = 1
@@ -1037,10 +1037,10 @@ TakeField:
                                         Thread.Sleep(5000)
                                         If fCheckOnTablePresenceOnAServer(kol4) = False Then Exit While
                                         If vMassGame_Tables(kol4).vPlayer1BehindATable = 1 Then
-                                            If fNumberOfThePlayer = 1 And vMassGame_Tables(kol4).vFlagUpdatePole_P1 = 1 Then v3_1 = 1
+                                            If vNumberOfThePlayer = 1 And vMassGame_Tables(kol4).vFlagUpdatePole_P1 = 1 Then v3_1 = 1
                                         End If
                                         If vMassGame_Tables(kol4).vPlayer2BehindATable = 1 Then
-                                            If fNumberOfThePlayer = 2 And vMassGame_Tables(kol4).vFlagUpdatePole_P2 = 1 Then v3_2 = 1
+                                            If vNumberOfThePlayer = 2 And vMassGame_Tables(kol4).vFlagUpdatePole_P2 = 1 Then v3_2 = 1
                                         End If
                                         If v3_1 = 0 And v3_2 = 0 Then
                                             kolCycles = kolCycles + 1
@@ -1057,7 +1057,7 @@ TakeField:
                                 Case 36
                                     strAnswer1 = vMassGame_Tables(kol4).fGetNum_Players().ToString()
                                     ch6 = "Quantity_the_person_behind_a_table"
-                                    fNumTypeSend = 1
+                                    vNumTypeSend = 1
                                 Case 37
                                     fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateFileName_Player1_P1, vMassGame_Tables(kol4).vFlagUpdateFileName_Player1_P2, ch2.ToString(), kol1 + 1)
                                 Case 38
@@ -1111,8 +1111,8 @@ TakeField:
                                 Case 51
                                     vMassGame_Tables(kol4).vPresencePlayer2 = 1
                             End Select
-                            If fNumTypeSend = 1 Then fSendMessageToClient(ch6, strAnswer1, ch2.ToString(), kol1 + 1, 2)
-                            If fNumTypeSend = 0 Then fSendMessageToClient(ch6, strAnswer1, CStr(kol4), 3)
+                            If vNumTypeSend = 1 Then fSendMessageToClient(ch6, strAnswer1, ch2.ToString(), kol1 + 1, 2)
+                            If vNumTypeSend = 0 Then fSendMessageToClient(ch6, strAnswer1, CStr(kol4), 3)
                         End If
                     End If
                 End If
@@ -1143,157 +1143,157 @@ TakeField:
                         ch4 = ch6.Substring(kol2, Poz1)
                         If q.fCheckInteger(ch4) = True Then a1 = Convert.ToInt32(ch4)
                         ch4 = ch6.Substring(kol2 + Poz1 + 1, a1)
-                        fNumTypeSend = -1
+                        vNumTypeSend = -1
                         f1 = 0
                         Select Case ch4
                             Case "IP_address_P1"
                                 f1 = 1
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "IP_address_P2"
                                 f1 = 2
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Port_P1"
                                 f1 = 3
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Port_P2"
                                 f1 = 4
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Set_name_player_1"
                                 f1 = 5
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Set_name_player_2"
                                 f1 = 6
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Set_file_name_player_1"
                                 f1 = 7
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Set_file_name_player_2"
                                 f1 = 8
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Get_Player1_Mod"
                                 f1 = 9
                                 strAnswer1 = vMassGame_Tables(kol4).vPlayer1_Mode.ToString()
                                 ch6 = "Player1_Mod"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                             Case "Get_Player2_Mod"
                                 f1 = 10
                                 strAnswer1 = vMassGame_Tables(kol4).vPlayer2_Mode.ToString()
                                 ch6 = "Player2_Mod"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                             Case "Set_Player1_Mod"
                                 f1 = 11
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Set_Player2_Mod"
                                 f1 = 12
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Set_symbol_in_data_pole"
                                 f1 = 13
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Get_LastCourse"
                                 f1 = 14
                                 strAnswer1 = vMassGame_Tables(kol4).vLastCourse.ToString()
                                 ch6 = "LastCourse"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                             Case "Get_Symbol1"
                                 f1 = 15
                                 strAnswer1 = vMassGame_Tables(kol4).vSymbol1
                                 ch6 = "Symbol1"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                             Case "Get_Record_of_courses"
                                 f1 = 16
                                 strAnswer1 = vMassGame_Tables(kol4).vRecordOfCourses
                                 ch6 = "Record_of_courses"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                             Case "Get_P1Ready"
                                 f1 = 17
                                 strAnswer1 = vMassGame_Tables(kol4).vP1Ready.ToString()
                                 ch6 = "P1Ready"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                             Case "Get_P2Ready"
                                 f1 = 18
                                 strAnswer1 = vMassGame_Tables(kol4).vP2Ready.ToString()
                                 ch6 = "P2Ready"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                             Case "Play_once_again_Player"
                                 f1 = 19
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Get_PlayOnceAgainEnabled"
                                 f1 = 20
                                 strAnswer1 = vMassGame_Tables(kol4).vPlayOnceAgainEnabled.ToString()
                                 ch6 = "PlayOnceAgainEnabled"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                             Case "Set_PlayOnceAgainEnabled"
                                 f1 = 21
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "DrawnGame_Player"
                                 f1 = 22
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Get_DrawnGameEnabled"
                                 f1 = 23
                                 strAnswer1 = vMassGame_Tables(kol4).vDrawnGameEnabled.ToString()
                                 ch6 = "DrawnGameEnabled"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                             Case "Set_DrawnGameEnabled"
                                 f1 = 24
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Drawn_game_is_accepted_Player"
                                 f1 = 25
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Surrender_Player"
                                 f1 = 26
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Get_SurrenderEnabled"
                                 f1 = 27
                                 strAnswer1 = vMassGame_Tables(kol4).vSurrenderEnabled.ToString()
                                 ch6 = "SurrenderEnabled"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                             Case "Set_SurrenderEnabled"
                                 f1 = 28
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Set_symbol_HOST"
                                 f1 = 29
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Set_Player1BehindATable"
                                 f1 = 30
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Set_Player2BehindATable"
                                 f1 = 31
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Get_Player1BehindATable"
                                 f1 = 32
                                 strAnswer1 = vMassGame_Tables(kol4).vPlayer1BehindATable.ToString()
                                 ch6 = "Player1BehindATable"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                             Case "Get_Player2BehindATable"
                                 f1 = 33
                                 strAnswer1 = vMassGame_Tables(kol4).vPlayer2BehindATable.ToString()
                                 ch6 = "Player2BehindATable"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                             Case "Player_left_because_of_a_table_Player"
                                 f1 = 34
-                                fNumTypeSend = 0
+                                vNumTypeSend = 0
                             Case "Get_GameIsFinished"
                                 f1 = 35
                                 strAnswer1 = vMassGame_Tables(kol4).vGameIsFinished.ToString()
                                 ch6 = "GameIsFinished"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                             Case "Get_GameTimePlayer1"
                                 f1 = 36
                                 strAnswer1 = vMassGame_Tables(kol4).vGameTimePlayer1.ToString()
                                 ch6 = "GameTimePlayer1"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                                 Thread.Sleep(1500)
                             Case "Get_GameTimePlayer2"
                                 f1 = 37
                                 strAnswer1 = vMassGame_Tables(kol4).vGameTimePlayer2.ToString()
                                 ch6 = "GameTimePlayer2"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                                 Thread.Sleep(1500)
                             Case "Get_TimeForACourse"
                                 f1 = 38
                                 strAnswer1 = vMassGame_Tables(kol4).fGetTime_To_Hod().ToString()
                                 ch6 = "TimeForACourse"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                             Case "Table_created"
                                 vMassGame_Tables(kol4).fSetCreated(1, vFlagError)
                             Case "Check_up_server_presence"
@@ -1302,14 +1302,14 @@ TakeField:
                                 f1 = 39
                                 strAnswer1 = vMassGame_Tables(kol4).vChat
                                 ch6 = "Chat"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                             Case "Whether_to_learn_the_field_is_created"
                                 f1 = 40
                                 strAnswer1 = vMassGame_Tables(kol4).vGamePoleCreated.ToString()
                                 ch6 = "GamePoleCreated"
-                                fNumTypeSend = 1
+                                vNumTypeSend = 1
                         End Select
-                        If fNumTypeSend = 1 Then fSendMessageToClient(ch6, strAnswer1, ch2.ToString(), kol1 + 1, 2)
+                        If vNumTypeSend = 1 Then fSendMessageToClient(ch6, strAnswer1, ch2.ToString(), kol1 + 1, 2)
                         Exit For
                     End If
                 Next
@@ -1324,7 +1324,7 @@ Indentificator9:
                         If ch4 = ";" Then j3 = 0 Else j3 = 1
                         Poz1 = j1 - kol2
                         ch4 = ch6.Substring(kol2, Poz1)
-                        fNumTypeSend = 0
+                        vNumTypeSend = 0
                         If Not (vMassGame_Tables Is Nothing) Then
                             If Not (vMassGame_Tables(kol4) Is Nothing) Then
                                 Select Case f1
@@ -1530,11 +1530,11 @@ Indentificator9:
                                         If vMassGame_Tables(kol4).vSymbol1 = "0" Then
                                             a3 = vMassGame_Tables(kol4).vIP_address_P2
                                             portnumber1 = vMassGame_Tables(kol4).vPort_P2
-                                            fNumberOfThePlayer = 2
+                                            vNumberOfThePlayer = 2
                                         Else
                                             a3 = vMassGame_Tables(kol4).vIP_address_P1
                                             portnumber1 = vMassGame_Tables(kol4).vPort_P1
-                                            fNumberOfThePlayer = 1
+                                            vNumberOfThePlayer = 1
                                         End If
 
                                         If a3 Is Nothing Then Exit Sub
@@ -1564,16 +1564,16 @@ Indentificator9:
                                             End If
                                         End While
 
-                                        If fNumberOfThePlayer = 1 Then vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P1 = 0
-                                        If fNumberOfThePlayer = 2 Then vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P2 = 0
-                                        If fNumberOfThePlayer = 1 Then vMassGame_Tables(kol4).vFlagUpdatePole_P1 = 0
-                                        If fNumberOfThePlayer = 2 Then vMassGame_Tables(kol4).vFlagUpdatePole_P2 = 0
-                                        If fNumberOfThePlayer = 1 Then vMassGame_Tables(kol4).vFlagUpdateLastCourse_P1 = 0
-                                        If fNumberOfThePlayer = 2 Then vMassGame_Tables(kol4).vFlagUpdateLastCourse_P2 = 0
-                                        If fNumberOfThePlayer = 1 Then vMassGame_Tables(kol4).vFlagUpdateYour_course_P1 = 0
-                                        If fNumberOfThePlayer = 2 Then vMassGame_Tables(kol4).vFlagUpdateYour_course_P2 = 0
-                                        If fNumberOfThePlayer = 1 Then vMassGame_Tables(kol4).vFlagUpdateRecord_of_courses_P1 = 0
-                                        If fNumberOfThePlayer = 2 Then vMassGame_Tables(kol4).vFlagUpdateRecord_of_courses_P2 = 0
+                                        If vNumberOfThePlayer = 1 Then vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P1 = 0
+                                        If vNumberOfThePlayer = 2 Then vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P2 = 0
+                                        If vNumberOfThePlayer = 1 Then vMassGame_Tables(kol4).vFlagUpdatePole_P1 = 0
+                                        If vNumberOfThePlayer = 2 Then vMassGame_Tables(kol4).vFlagUpdatePole_P2 = 0
+                                        If vNumberOfThePlayer = 1 Then vMassGame_Tables(kol4).vFlagUpdateLastCourse_P1 = 0
+                                        If vNumberOfThePlayer = 2 Then vMassGame_Tables(kol4).vFlagUpdateLastCourse_P2 = 0
+                                        If vNumberOfThePlayer = 1 Then vMassGame_Tables(kol4).vFlagUpdateYour_course_P1 = 0
+                                        If vNumberOfThePlayer = 2 Then vMassGame_Tables(kol4).vFlagUpdateYour_course_P2 = 0
+                                        If vNumberOfThePlayer = 1 Then vMassGame_Tables(kol4).vFlagUpdateRecord_of_courses_P1 = 0
+                                        If vNumberOfThePlayer = 2 Then vMassGame_Tables(kol4).vFlagUpdateRecord_of_courses_P2 = 0
                                         While 1 = 1
                                             If kolCycles = vMaxNumCycles Or vStopThreads = 1 Then Exit Sub
                                             strAnswer1 = vMassGame_Tables(kol4).vGamePoleCreated.ToString()
@@ -1611,10 +1611,10 @@ Indentificator9:
                                             v3_2 = 0
                                             If fCheckOnTablePresenceOnAServer(kol4) = True Then
                                                 If vMassGame_Tables(kol4).vPlayer1BehindATable = 1 Then
-                                                    If fNumberOfThePlayer = 1 And vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P1 = 1 Then v3_1 = 1
+                                                    If vNumberOfThePlayer = 1 And vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P1 = 1 Then v3_1 = 1
                                                 End If
                                                 If vMassGame_Tables(kol4).vPlayer2BehindATable = 1 Then
-                                                    If fNumberOfThePlayer = 2 And vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P2 = 1 Then v3_2 = 1
+                                                    If vNumberOfThePlayer = 2 And vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P2 = 1 Then v3_2 = 1
                                                 End If
                                                 If v3_1 = 0 And v3_2 = 0 Then
                                                     kolCycles = kolCycles + 1
@@ -1626,10 +1626,10 @@ Indentificator9:
                                             v3_2 = 0
                                             If fCheckOnTablePresenceOnAServer(kol4) = True Then
                                                 If vMassGame_Tables(kol4).vPlayer1BehindATable = 1 Then
-                                                    If fNumberOfThePlayer = 1 And vMassGame_Tables(kol4).vFlagUpdatePole_P1 = 1 Then v3_1 = 1
+                                                    If vNumberOfThePlayer = 1 And vMassGame_Tables(kol4).vFlagUpdatePole_P1 = 1 Then v3_1 = 1
                                                 End If
                                                 If vMassGame_Tables(kol4).vPlayer2BehindATable = 1 Then
-                                                    If fNumberOfThePlayer = 2 And vMassGame_Tables(kol4).vFlagUpdatePole_P2 = 1 Then v3_2 = 1
+                                                    If vNumberOfThePlayer = 2 And vMassGame_Tables(kol4).vFlagUpdatePole_P2 = 1 Then v3_2 = 1
                                                 End If
                                                 If v3_1 = 0 And v3_2 = 0 Then
                                                     kolCycles = kolCycles + 1
@@ -1641,10 +1641,10 @@ Indentificator9:
                                             v3_2 = 0
                                             If fCheckOnTablePresenceOnAServer(kol4) = True Then
                                                 If vMassGame_Tables(kol4).vPlayer1BehindATable = 1 Then
-                                                    If fNumberOfThePlayer = 1 And vMassGame_Tables(kol4).vFlagUpdateLastCourse_P1 = 1 Then v3_1 = 1
+                                                    If vNumberOfThePlayer = 1 And vMassGame_Tables(kol4).vFlagUpdateLastCourse_P1 = 1 Then v3_1 = 1
                                                 End If
                                                 If vMassGame_Tables(kol4).vPlayer2BehindATable = 1 Then
-                                                    If fNumberOfThePlayer = 2 And vMassGame_Tables(kol4).vFlagUpdateLastCourse_P2 = 1 Then v3_2 = 1
+                                                    If vNumberOfThePlayer = 2 And vMassGame_Tables(kol4).vFlagUpdateLastCourse_P2 = 1 Then v3_2 = 1
                                                 End If
                                                 If v3_1 = 0 And v3_2 = 0 Then
                                                     kolCycles = kolCycles + 1
@@ -1656,10 +1656,10 @@ Indentificator9:
                                             v3_2 = 0
                                             If fCheckOnTablePresenceOnAServer(kol4) = False Then Exit While
                                             If vMassGame_Tables(kol4).vPlayer1BehindATable = 1 Then
-                                                If fNumberOfThePlayer = 1 And vMassGame_Tables(kol4).vFlagUpdateRecord_of_courses_P1 = 1 Then v3_1 = 1
+                                                If vNumberOfThePlayer = 1 And vMassGame_Tables(kol4).vFlagUpdateRecord_of_courses_P1 = 1 Then v3_1 = 1
                                             End If
                                             If vMassGame_Tables(kol4).vPlayer2BehindATable = 1 Then
-                                                If fNumberOfThePlayer = 2 And vMassGame_Tables(kol4).vFlagUpdateRecord_of_courses_P2 = 1 Then v3_2 = 1
+                                                If vNumberOfThePlayer = 2 And vMassGame_Tables(kol4).vFlagUpdateRecord_of_courses_P2 = 1 Then v3_2 = 1
                                             End If
                                             If v3_1 = 0 And v3_2 = 0 Then
                                                 kolCycles = kolCycles + 1
@@ -1690,10 +1690,10 @@ Indentificator9:
                                             Thread.Sleep(400)
                                             If fCheckOnTablePresenceOnAServer(kol4) = False Then Exit While
                                             If vMassGame_Tables(kol4).vPlayer1BehindATable = 1 Then
-                                                If fNumberOfThePlayer = 1 And vMassGame_Tables(kol4).vFlagUpdateYour_course_P1 = 1 Then v3_1 = 1
+                                                If vNumberOfThePlayer = 1 And vMassGame_Tables(kol4).vFlagUpdateYour_course_P1 = 1 Then v3_1 = 1
                                             End If
                                             If vMassGame_Tables(kol4).vPlayer2BehindATable = 1 Then
-                                                If fNumberOfThePlayer = 2 And vMassGame_Tables(kol4).vFlagUpdateYour_course_P2 = 1 Then v3_2 = 1
+                                                If vNumberOfThePlayer = 2 And vMassGame_Tables(kol4).vFlagUpdateYour_course_P2 = 1 Then v3_2 = 1
                                             End If
                                             If v3_1 = 0 And v3_2 = 0 Then
                                                 kolCycles = kolCycles + 1
@@ -1744,7 +1744,7 @@ Indentificator9:
                                             vMassGame_Tables(kol4).vPlayer1BehindATable = Convert.ToInt32(ch4)
                                             strAnswer1 = vMassGame_Tables(kol4).vPlayer1BehindATable.ToString()
                                             ch6 = "Player1BehindATable"
-                                            fNumTypeSend = 1
+                                            vNumTypeSend = 1
                                         End If
                                         fCountUpQuantityOfPlayersBehindATable(kol4)
                                     Case 31
@@ -1752,7 +1752,7 @@ Indentificator9:
                                             vMassGame_Tables(kol4).vPlayer2BehindATable = Convert.ToInt32(ch4)
                                             strAnswer1 = vMassGame_Tables(kol4).vPlayer2BehindATable.ToString()
                                             ch6 = "Player2BehindATable"
-                                            fNumTypeSend = 1
+                                            vNumTypeSend = 1
                                         End If
                                         fCountUpQuantityOfPlayersBehindATable(kol4)
                                     Case 34
@@ -1878,7 +1878,7 @@ Indentificator9:
                                             End While
                                         End If
                                 End Select
-                                If fNumTypeSend = 1 Then fSendMessageToClient(ch6, strAnswer1, CStr(kol4), 3)
+                                If vNumTypeSend = 1 Then fSendMessageToClient(ch6, strAnswer1, CStr(kol4), 3)
                             End If
                         End If
                     End If
