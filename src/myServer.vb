@@ -387,17 +387,17 @@ CheckTable:
 
             ' Обрабатываем пришедший массив
             Dim kolCycles As Integer
-            Dim ch2 As IPAddress
+            Dim vIP_Client As IPAddress
             Dim strAnswer1 As String
             Dim ch4, ch6 As String
             Dim Poz1, j1, j2, j3, a1, kol1, kol2 As Integer
-            Dim vNumberOfThePlayer, v9, kol4, kol5, kol6, kol7, kol8, vNumTypeSend As Integer
-            Dim v3_1, v3_2, Size_Pole_1, f1, f2, f4, f5, a2, portnumber1, vNumClient, uu1, uu2, p As Integer
-            Dim an1, Chat_Nickname1, vPlayer_Nickname, gg, ch3, ch5, ch7 As String
+            Dim vNumberOfThePlayer, v9, kol4, kol5, kol6, kol7, vNum_Selected_GT, vNumTypeSend As Integer
+            Dim v3_1, v3_2, Size_Pole_1, f1, f2, f4, f5, a2, portnumber1, vNumClient, vPortForClient, vNumNewClient, p As Integer
+            Dim vSymbol_HOST, vName_Player_HOST, vPlayer_Nickname, gg, vKey, vNickName, ch7 As String
             Dim a3 As IPAddress
 
             kolCycles = 0
-            ch2 = Nothing
+            vIP_Client = Nothing
             strAnswer1 = ""
             ch6 = strRequest
             j2 = 0
@@ -405,13 +405,13 @@ CheckTable:
             Poz1 = 0
             a1 = 0
             kol2 = 0
-            ' Определяем IP-адрес (ch2)
+            ' Определяем IP-адрес (vIP_Client)
             For j1 = 0 To ch6.Length - 1
                 ch4 = ch6.Substring(j1, 1)
                 If ch4 = "_" Then
                     Poz1 = j1
                     ch4 = ch6.Substring(0, Poz1)
-                    ch2 = IPAddress.Parse(ch4)
+                    vIP_Client = IPAddress.Parse(ch4)
                     j3 = 1 ' означает что значение IP-адрес получено
                     Exit For
                 End If
@@ -451,7 +451,7 @@ CheckTable:
                     ch4 = ch6.Substring(kol2 + Poz1 + 1, a1)
                     Select Case ch4
                         Case "I_am_present"
-                            fIAmPresent(ch2.ToString(), kol1 + 1)
+                            fIAmPresent(vIP_Client.ToString(), kol1 + 1)
                         Case "Create_table"
                             j2 = 1
                         Case "Get_name_player_1_Table_number"
@@ -557,11 +557,11 @@ CheckTable:
                 End If
             Next
             If j2 = 22 Then
-                fSendMessageToClient("Server_is_present", "", ch2.ToString(), kol1 + 1, 1)
+                fSendMessageToClient("Server_is_present", "", vIP_Client.ToString(), kol1 + 1, 1)
             End If
             If j2 = 1 Or j2 = 17 Or j2 = 18 Or j2 = 27 Then ' (j2 - Type_Question)
-                an1 = ""
-                Chat_Nickname1 = ""
+                vSymbol_HOST = ""
+                vName_Player_HOST = ""
 
                 v9 = 1
 
@@ -583,13 +583,13 @@ Indentificator2:
                                 Case 2
                                     If q.fCheckInteger(ch4) = True Then kol6 = Convert.ToInt32(ch4)
                                 Case 3
-                                    an1 = ch4
+                                    vSymbol_HOST = ch4
                                 Case 4
                                     If q.fCheckInteger(ch4) = True Then kol7 = Convert.ToInt32(ch4)
                                 Case 5
-                                    Chat_Nickname1 = ch4
+                                    vName_Player_HOST = ch4
                                 Case 6
-                                    If q.fCheckInteger(ch4) = True Then kol8 = Convert.ToInt32(ch4)
+                                    If q.fCheckInteger(ch4) = True Then vNum_Selected_GT = Convert.ToInt32(ch4)
                             End Select
                         End If
                         If j2 = 17 Or j2 = 18 Then
@@ -612,8 +612,8 @@ Indentificator2:
 EndIndentificator2:
                 If j3 = 1 Then GoTo Indentificator2
                 If v9 = 7 And j2 = 1 Then
-                    fCreate_Game_Table(kol5, kol6, an1, kol7, Chat_Nickname1, kol8)
-                    fSendMessageToClient("The_table_is_created_Table_number", kol8.ToString(), ch2.ToString(), kol1 + 1, 2)
+                    fCreate_Game_Table(kol5, kol6, vSymbol_HOST, kol7, vName_Player_HOST, vNum_Selected_GT)
+                    fSendMessageToClient("The_table_is_created_Table_number", vNum_Selected_GT.ToString(), vIP_Client.ToString(), kol1 + 1, 2)
                 End If
                 If v9 = 2 And j2 = 18 Then
                     fDelPlayer(vPlayer_Nickname)
@@ -652,7 +652,7 @@ EndIndentificator3:
                     ' Выводим интересующие переменные
 
                     kol4 = kol5
-                    vNumberOfThePlayer = fToLearnNumberOfPlayer(kol4, ch2.ToString(), kol1 + 1)
+                    vNumberOfThePlayer = fToLearnNumberOfPlayer(kol4, vIP_Client.ToString(), kol1 + 1)
                     vNumTypeSend = -1
                     strAnswer1 = ""
                     If Not (vMassGame_Tables Is Nothing) Then
@@ -976,21 +976,21 @@ EndIndentificator3:
                                     vNumTypeSend = 1
                                     Thread.Sleep(1500)
                                 Case 23
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagModsPlayer1IsUpdated_P1, vMassGame_Tables(kol4).vFlagModsPlayer1IsUpdated_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagModsPlayer1IsUpdated_P1, vMassGame_Tables(kol4).vFlagModsPlayer1IsUpdated_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 24
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagModsPlayer2IsUpdated_P1, vMassGame_Tables(kol4).vFlagModsPlayer2IsUpdated_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagModsPlayer2IsUpdated_P1, vMassGame_Tables(kol4).vFlagModsPlayer2IsUpdated_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 25
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P1, vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P1, vMassGame_Tables(kol4).vFlagP1ReadyUpdated_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 26
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagP2ReadyUpdated_P1, vMassGame_Tables(kol4).vFlagP2ReadyUpdated_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagP2ReadyUpdated_P1, vMassGame_Tables(kol4).vFlagP2ReadyUpdated_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 28
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateNickName_Player1_P1, vMassGame_Tables(kol4).vFlagUpdateNickName_Player1_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateNickName_Player1_P1, vMassGame_Tables(kol4).vFlagUpdateNickName_Player1_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 29
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateNickName_Player2_P1, vMassGame_Tables(kol4).vFlagUpdateNickName_Player2_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateNickName_Player2_P1, vMassGame_Tables(kol4).vFlagUpdateNickName_Player2_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 30
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P1, vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P1, vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 31
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateBeginNewGame_P1, vMassGame_Tables(kol4).vFlagUpdateBeginNewGame_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateBeginNewGame_P1, vMassGame_Tables(kol4).vFlagUpdateBeginNewGame_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 32
                                     If vNumberOfThePlayer = 1 Then vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P1 = 0
                                     If vNumberOfThePlayer = 2 Then vMassGame_Tables(kol4).vFlagUpdateGamePoleCreated_P2 = 0
@@ -1005,7 +1005,7 @@ TakeField:
                                         GoTo TakeField
                                     End If
                                     ch6 = "GamePoleCreated"
-                                    fSendMessageToClient(ch6, strAnswer1, ch2.ToString(), kol1 + 1, 2)
+                                    fSendMessageToClient(ch6, strAnswer1, vIP_Client.ToString(), kol1 + 1, 2)
                                     Thread.Sleep(200)
                                     If fCheckOnTablePresenceOnAServer(kol4) = True Then
                                         If vMassGame_Tables(kol4).vPlayer1BehindATable = 1 Then
@@ -1033,7 +1033,7 @@ TakeField:
                                             Next
                                         Next
                                         ch6 = "Get_data_pole"
-                                        fSendMessageToClient(ch6, strAnswer1, ch2.ToString(), kol1 + 1, 2)
+                                        fSendMessageToClient(ch6, strAnswer1, vIP_Client.ToString(), kol1 + 1, 2)
                                         Thread.Sleep(5000)
                                         If fCheckOnTablePresenceOnAServer(kol4) = False Then Exit While
                                         If vMassGame_Tables(kol4).vPlayer1BehindATable = 1 Then
@@ -1049,21 +1049,21 @@ TakeField:
                                         End If
                                     End While
                                 Case 33
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdatePole_P1, vMassGame_Tables(kol4).vFlagUpdatePole_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdatePole_P1, vMassGame_Tables(kol4).vFlagUpdatePole_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 34
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdatePlayer1BehindATable_P1, vMassGame_Tables(kol4).vFlagUpdatePlayer1BehindATable_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdatePlayer1BehindATable_P1, vMassGame_Tables(kol4).vFlagUpdatePlayer1BehindATable_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 35
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdatePlayer2BehindATable_P1, vMassGame_Tables(kol4).vFlagUpdatePlayer2BehindATable_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdatePlayer2BehindATable_P1, vMassGame_Tables(kol4).vFlagUpdatePlayer2BehindATable_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 36
                                     strAnswer1 = vMassGame_Tables(kol4).fGetNum_Players().ToString()
                                     ch6 = "Quantity_the_person_behind_a_table"
                                     vNumTypeSend = 1
                                 Case 37
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateFileName_Player1_P1, vMassGame_Tables(kol4).vFlagUpdateFileName_Player1_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateFileName_Player1_P1, vMassGame_Tables(kol4).vFlagUpdateFileName_Player1_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 38
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateFileName_Player2_P1, vMassGame_Tables(kol4).vFlagUpdateFileName_Player2_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateFileName_Player2_P1, vMassGame_Tables(kol4).vFlagUpdateFileName_Player2_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 39
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateButtonACourseAndTextBox_P1P2_P1, vMassGame_Tables(kol4).vFlagUpdateButtonACourseAndTextBox_P1P2_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateButtonACourseAndTextBox_P1P2_P1, vMassGame_Tables(kol4).vFlagUpdateButtonACourseAndTextBox_P1P2_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 40
                                     vMassGame_Tables(kol4).vFlagUpdateButtonACourseAndTextBox_P1P2_P1 = 0
                                     vMassGame_Tables(kol4).vFlagUpdateButtonACourseAndTextBox_P1P2_P2 = 0
@@ -1089,29 +1089,29 @@ TakeField:
                                         End If
                                     End While
                                 Case 41
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateYour_course_P1, vMassGame_Tables(kol4).vFlagUpdateYour_course_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateYour_course_P1, vMassGame_Tables(kol4).vFlagUpdateYour_course_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 42
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateLastCourse_P1, vMassGame_Tables(kol4).vFlagUpdateLastCourse_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateLastCourse_P1, vMassGame_Tables(kol4).vFlagUpdateLastCourse_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 43
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateRecord_of_courses_P1, vMassGame_Tables(kol4).vFlagUpdateRecord_of_courses_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateRecord_of_courses_P1, vMassGame_Tables(kol4).vFlagUpdateRecord_of_courses_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 44
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateGameIsFinished_P1, vMassGame_Tables(kol4).vFlagUpdateGameIsFinished_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateGameIsFinished_P1, vMassGame_Tables(kol4).vFlagUpdateGameIsFinished_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 45
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateGameBegun_P1, vMassGame_Tables(kol4).vFlagUpdateGameBegun_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateGameBegun_P1, vMassGame_Tables(kol4).vFlagUpdateGameBegun_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 46
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateDrawnGameEnabled_P1, vMassGame_Tables(kol4).vFlagUpdateDrawnGameEnabled_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateDrawnGameEnabled_P1, vMassGame_Tables(kol4).vFlagUpdateDrawnGameEnabled_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 47
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateSurrenderEnabled_P1, vMassGame_Tables(kol4).vFlagUpdateSurrenderEnabled_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateSurrenderEnabled_P1, vMassGame_Tables(kol4).vFlagUpdateSurrenderEnabled_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 48
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdatePlayOnceAgainEnabled_P1, vMassGame_Tables(kol4).vFlagUpdatePlayOnceAgainEnabled_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdatePlayOnceAgainEnabled_P1, vMassGame_Tables(kol4).vFlagUpdatePlayOnceAgainEnabled_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 49
-                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateChat_P1, vMassGame_Tables(kol4).vFlagUpdateChat_P2, ch2.ToString(), kol1 + 1)
+                                    fFlagsP1P2BehindATable(kol4, vMassGame_Tables(kol4).vFlagUpdateChat_P1, vMassGame_Tables(kol4).vFlagUpdateChat_P2, vIP_Client.ToString(), kol1 + 1)
                                 Case 50
                                     vMassGame_Tables(kol4).vPresencePlayer1 = 1
                                 Case 51
                                     vMassGame_Tables(kol4).vPresencePlayer2 = 1
                             End Select
-                            If vNumTypeSend = 1 Then fSendMessageToClient(ch6, strAnswer1, ch2.ToString(), kol1 + 1, 2)
+                            If vNumTypeSend = 1 Then fSendMessageToClient(ch6, strAnswer1, vIP_Client.ToString(), kol1 + 1, 2)
                             If vNumTypeSend = 0 Then fSendMessageToClient(ch6, strAnswer1, CStr(kol4), 3)
                         End If
                     End If
@@ -1297,7 +1297,7 @@ TakeField:
                             Case "Table_created"
                                 vMassGame_Tables(kol4).fSetCreated(1, vFlagError)
                             Case "Check_up_server_presence"
-                                fSendMessageToClient("Server_is_present", "", ch2.ToString(), kol1 + 1, 1)
+                                fSendMessageToClient("Server_is_present", "", vIP_Client.ToString(), kol1 + 1, 1)
                             Case "Get_chat_messages"
                                 f1 = 39
                                 strAnswer1 = vMassGame_Tables(kol4).vChat
@@ -1309,7 +1309,7 @@ TakeField:
                                 ch6 = "GamePoleCreated"
                                 vNumTypeSend = 1
                         End Select
-                        If vNumTypeSend = 1 Then fSendMessageToClient(ch6, strAnswer1, ch2.ToString(), kol1 + 1, 2)
+                        If vNumTypeSend = 1 Then fSendMessageToClient(ch6, strAnswer1, vIP_Client.ToString(), kol1 + 1, 2)
                         Exit For
                     End If
                 Next
@@ -1506,7 +1506,7 @@ Indentificator9:
                                         gg = ch4.Substring(0, 1)
                                         If gg <> "+" And gg <> "0" Then GoTo End1
                                         ' Only the side to move may move: "+" is player 1's symbol and "0" player 2's
-                                        If gg <> vMassGame_Tables(kol4).vSymbol1 Or fToLearnNumberOfPlayer(kol4, ch2.ToString(), kol1 + 1) <> If(gg = "+", 1, 2) Then GoTo End1
+                                        If gg <> vMassGame_Tables(kol4).vSymbol1 Or fToLearnNumberOfPlayer(kol4, vIP_Client.ToString(), kol1 + 1) <> If(gg = "+", 1, 2) Then GoTo End1
                                         a1 = ch4.Length - 2
                                         ch7 = ch4.Substring(2, a1) ' номер
                                         If q.fCheckInteger(ch7) = True Then a2 = Convert.ToInt32(ch7)
@@ -1888,7 +1888,7 @@ Indentificator9:
             If j2 = 14 Then
                 strAnswer1 = fGetName()
                 ch6 = "Name_server"
-                fSendMessageToClient(ch6, strAnswer1, ch2.ToString(), kol1 + 1, 2)
+                fSendMessageToClient(ch6, strAnswer1, vIP_Client.ToString(), kol1 + 1, 2)
             End If
             If j2 = 15 Then ' Get_inf_game_tables
                 strAnswer1 = ""
@@ -1904,7 +1904,7 @@ Indentificator9:
                     End If
                 Next
                 ch6 = "Inf_game_tables"
-                fSendMessageToClient(ch6, strAnswer1, ch2.ToString(), kol1 + 1, 2)
+                fSendMessageToClient(ch6, strAnswer1, vIP_Client.ToString(), kol1 + 1, 2)
             End If
             If j2 = 20 Then ' Подключение игрока к серверу
                 kol2 = kol2 + (Poz1 + 1 + a1 + 1)
@@ -1920,10 +1920,10 @@ Entry2:
                             If ch4 <> "" Then
                                 Select Case v9
                                     Case 1
-                                        ch5 = ch4
+                                        vNickName = ch4
                                         f1 = 1
                                     Case 2
-                                        ch3 = ch4
+                                        vKey = ch4
                                         f1 = 0
                                 End Select
                                 If v9 > 0 Then kol2 = j1 + 1
@@ -1951,20 +1951,20 @@ EndEntry2:
                 ' Если нет, добавляем игрока и выдаем ему порт
                 ' Ждем подтверждения подключения от клиента
 
-                If fCheckNickName(ch5) = True Then v9 = 1 Else fSendMessageToClient("Nickname_it_is_occupied", "", ch2.ToString(), kol1 + 1, 0)
-                If fCheckKey(ch3) = True Then f1 = 1 Else fSendMessageToClient("Key_is_occupied", "", ch2.ToString(), kol1 + 1, 0)
+                If fCheckNickName(vNickName) = True Then v9 = 1 Else fSendMessageToClient("Nickname_it_is_occupied", "", vIP_Client.ToString(), kol1 + 1, 0)
+                If fCheckKey(vKey) = True Then f1 = 1 Else fSendMessageToClient("Key_is_occupied", "", vIP_Client.ToString(), kol1 + 1, 0)
                 If v9 = 1 And f1 = 1 Then
-                    uu1 = 0
-                    uu2 = -1
-                    fAddPlayer(ch5, ch3, ch2.ToString(), kol1 + 1, uu1, uu2)
-                    If uu1 <> 0 And uu2 <> -1 Then
+                    vPortForClient = 0
+                    vNumNewClient = -1
+                    fAddPlayer(vNickName, vKey, vIP_Client.ToString(), kol1 + 1, vPortForClient, vNumNewClient)
+                    If vPortForClient <> 0 And vNumNewClient <> -1 Then
 del:                    If kolCycles = vMaxNumCycles Or vStopThreads = 1 Then Exit Sub
-                        fSendMessageToClient("We_were_connected", uu1.ToString(), ch2.ToString(), kol1 + 1, 2)
+                        fSendMessageToClient("We_were_connected", vPortForClient.ToString(), vIP_Client.ToString(), kol1 + 1, 2)
                         Thread.Sleep(10000)
                         kolCycles = kolCycles + 1
-                        If vMass_PresenceToConnectClient(uu2) = 0 Then GoTo del
+                        If vMass_PresenceToConnectClient(vNumNewClient) = 0 Then GoTo del
                     Else
-                        fDelPlayer(ch5)
+                        fDelPlayer(vNickName)
                     End If
                     f1 = 18
                 End If
