@@ -25,7 +25,7 @@ Public Class myGame_Table
     Public vP1Ready, vP2Ready As Integer 'игроки готовы
     Public vGameBegun As Integer ' для открытия игрового столика игроком
     ''' <summary>
-    ''' Cells hold "." (empty, set by dNowGame), "+" or "0"; fLine5_main looks only for "+" and "0".
+    ''' Cells hold "." (empty, set by fNewGame), "+" or "0"; fLine5_main looks only for "+" and "0".
     ''' </summary>
     Public vpole1(,) As Char ' игроваое поле
     Public vGamePoleCreated As Integer
@@ -132,7 +132,7 @@ Public Class myGame_Table
     Public vPresencePlayer2 As Integer
 
     ''' <summary>
-    ''' Scratch state shared by fLine5_main, fShablon5 and dNowGame. Because these are instance
+    ''' Scratch state shared by fLine5_main, fShablon5 and fNewGame. Because these are instance
     ''' fields, two of these calls must not run at once on the same table.
     ''' </summary>
     Private vFStep As Integer
@@ -151,7 +151,7 @@ Public Class myGame_Table
 
     Private vKol As Integer
 
-    Private s As Char
+    Private vCell As Char
     
     ''' <summary>
     ''' Returns True if either symbol has five in a row. On True it clears begun and ready flags,
@@ -160,21 +160,21 @@ Public Class myGame_Table
     Public Function fLine5_main() As Boolean
 
 
-        Dim Ff As Integer
+        Dim vNumSymbol As Integer
 
-        Ff = 0
+        vNumSymbol = 0
         vFlag = 0
 
-        Dim simvol As String = ""
+        Dim vSymbol As String = ""
 
 
         Do
 
-            If Ff = 0 Then
-                simvol = "+"
+            If vNumSymbol = 0 Then
+                vSymbol = "+"
             End If
-            If Ff = 1 Then
-                simvol = "0"
+            If vNumSymbol = 1 Then
+                vSymbol = "0"
             End If
 
             ' Eight directions as linear-index steps. On a 15 board: right is 1, down is 15,
@@ -183,11 +183,11 @@ Public Class myGame_Table
                 For vi = -1 To 1
 
                     ' A zero step would count the same cell five times.
-                    If vj = 0 And vi = 0 Then GoTo pro1
+                    If vj = 0 And vi = 0 Then GoTo NextStep
 
                     vFStep = vSize_Pole * vj + vi
 
-                    fShablon5(simvol)
+                    fShablon5(vSymbol)
 
 
                     If vFlag = 1 Then 'если найдена линия из пяти символов
@@ -195,8 +195,8 @@ Public Class myGame_Table
                         vP1Ready = 0
                         vP2Ready = 0
 
-                        ' Ff 0 is "+", giving 1; Ff 1 is "0", giving 2.
-                        vWin = Ff + 1
+                        ' vNumSymbol 0 is "+", giving 1; vNumSymbol 1 is "0", giving 2.
+                        vWin = vNumSymbol + 1
                         fStopTimer2()
                         fStopTimer()
                         Return True
@@ -204,29 +204,29 @@ Public Class myGame_Table
                     End If
 
 
-pro1:
+NextStep:
                 Next vi
             Next vj
 
 
-            Ff = Ff + 1
+            vNumSymbol = vNumSymbol + 1
             ' The loop runs exactly twice, once per symbol, and then returns False.
-            If Ff <= 1 Then GoTo Metka1
+            If vNumSymbol <= 1 Then GoTo NextSymbol
 
             Return False
 
-Metka1:
+NextSymbol:
 
         Loop
 
     End Function
 
     ''' <summary>
-    ''' Scans every start cell for five cells of simvol along vFStep. Only the first character of
+    ''' Scans every start cell for five cells of vSymbol along vFStep. Only the first character of
     ''' the string passed by fLine5_main is used. It sets vFlag to 1 and never clears it, so the
     ''' caller must reset it.
     ''' </summary>
-    Private Sub fShablon5(ByVal simvol As Char)
+    Private Sub fShablon5(ByVal vSymbol As Char)
 
         '///Найдём координаты первого X или О на поле///
 
@@ -264,9 +264,9 @@ Metka1:
 
 
                     '***проверка на соотвествие полю***
-                    s = vpole1(myGlobalDataHOST.q.j, myGlobalDataHOST.q.i)
+                    vCell = vpole1(myGlobalDataHOST.q.j, myGlobalDataHOST.q.i)
 
-                    If s = simvol Then
+                    If vCell = vSymbol Then
                         vKol = vKol + 1
                     End If
                 Next z
@@ -610,7 +610,7 @@ Metka1:
     End Sub
 
     ' создание новой игры
-    Public Sub dNowGame()
+    Public Sub fNewGame()
 
         '-----Обнуление массивов------
         vpole1 = Nothing

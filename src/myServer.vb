@@ -785,7 +785,7 @@ EndIndentificator3:
                                     End While
                                 Case 11
                                     'Check_up_begin_new_game
-                                    vMassGame_Tables(kol4).dNowGame()
+                                    vMassGame_Tables(kol4).fNewGame()
                                     vMassGame_Tables(kol4).vFlagUpdateGameIsFinished_P1 = 0
                                     vMassGame_Tables(kol4).vFlagUpdateGameIsFinished_P2 = 0
                                     v3_1 = 0
@@ -2362,18 +2362,18 @@ End1:
     End Sub
 
     Private Sub fCountingGameTables()
-        Dim vHelp_Var_1, i As Integer
-        vHelp_Var_1 = -1
+        Dim vLast_Game_Table, i As Integer
+        vLast_Game_Table = -1
         vNum_Game_Tables = 0
         For i = 0 To vNum_Last_Game_Table
             If Not (vMassGame_Tables Is Nothing) Then
                 If Not (vMassGame_Tables(i) Is Nothing) Then
                     vNum_Game_Tables = vNum_Game_Tables + 1
-                    vHelp_Var_1 = i
+                    vLast_Game_Table = i
                 End If
             End If
         Next
-        If vHelp_Var_1 > -1 Then vNum_Last_Game_Table = vHelp_Var_1
+        If vLast_Game_Table > -1 Then vNum_Last_Game_Table = vLast_Game_Table
     End Sub
 
     Public Sub fSignal_2P(vStr2 As String, vNum_Selected_GT As Integer)

@@ -214,7 +214,7 @@ Public Class TableTests
     Public Sub FiveInARow_WinsInEachDirectionButNotWithFourOrPastARowEnd(vWins As Boolean, vRow As Integer, vColumn As Integer, vStep As Integer, vCount As Integer)
         Dim vTable As New myGame_Table
         vTable.fSetSize_Pole(15, 0)
-        vTable.dNowGame()
+        vTable.fNewGame()
         For z = 0 To vCount - 1
             Dim vCell = vRow * 15 + vColumn + z * vStep
             vTable.vpole1(vCell \ 15, vCell Mod 15) = "0"c
