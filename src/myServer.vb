@@ -2136,14 +2136,14 @@ End1:
 
             ' Переменные которые используются только здесь
             Dim file_exist As Integer
-            Dim exp1, exp2 As Integer
-            Dim a1_1, a2_1 As Integer
+            Dim vRating1, vRating2 As Integer
+            Dim vLine1, vLine2 As Integer
             Dim dd1 As String
             Dim i_1 As Integer
 
             file_exist = 0
-            a1_1 = -1 ' Номер строки рейтинга первого игрока в файле
-            a2_1 = -1 ' Номер строки рейтинга второго игрока в файле
+            vLine1 = -1 ' Номер строки рейтинга первого игрока в файле
+            vLine2 = -1 ' Номер строки рейтинга второго игрока в файле
 
             Dim reader As StreamReader
             reader = Nothing
@@ -2186,24 +2186,24 @@ End1:
                                 If vEmpty = 0 Then
                                     If q.fCheckInteger(dd3) = True Then
                                         If dd2 = NickName1 Then ' Число
-                                            exp1 = Convert.ToInt32(dd3)
-                                            a1_1 = i_1
+                                            vRating1 = Convert.ToInt32(dd3)
+                                            vLine1 = i_1
                                             kolFound = kolFound + 1
                                         End If
                                         If dd2 = NickName2 Then ' Число
-                                            exp2 = Convert.ToInt32(dd3)
-                                            a2_1 = i_1
+                                            vRating2 = Convert.ToInt32(dd3)
+                                            vLine2 = i_1
                                             kolFound = kolFound + 1
                                         End If
                                     End If
                                 End If
                                 If vEmpty = 1 Then
                                     If dd2 = NickName1 Then
-                                        exp1 = 1500
+                                        vRating1 = 1500
                                         kolFound = kolFound + 1
                                     End If
                                     If dd2 = NickName2 Then
-                                        exp2 = 1500
+                                        vRating2 = 1500
                                         kolFound = kolFound + 1
                                     End If
                                 End If
@@ -2224,15 +2224,15 @@ End1:
                 End If
             End If
 
-            If a1_1 = -1 Then exp1 = 1500
-            If a2_1 = -1 Then exp2 = 1500
+            If vLine1 = -1 Then vRating1 = 1500
+            If vLine2 = -1 Then vRating2 = 1500
 
-            Dim gg3, gg4 As Integer ' Новые очки игроков
-            gg3 = -1
-            gg4 = -1
+            Dim vNewRating1, vNewRating2 As Integer ' Новые очки игроков
+            vNewRating1 = -1
+            vNewRating2 = -1
 
-            Dim kk_1 As Integer
-            Dim ll_1 As Integer
+            Dim vChange1 As Integer
+            Dim vChange2 As Integer
             Dim W1 As Double
             If vFlag1 = 1 Then ' Ничья игроков
                 W1 = 0.5
@@ -2248,29 +2248,29 @@ End1:
             Dim K_1 As Double
             K_1 = 20
             Dim Ea1 As Double
-            Ea1 = 1 / (1 + 10 ^ ((exp2 - exp1) / 400))
-            gg3 = exp1 + K_1 * (W1 - Ea1)
+            Ea1 = 1 / (1 + 10 ^ ((vRating2 - vRating1) / 400))
+            vNewRating1 = vRating1 + K_1 * (W1 - Ea1)
 
-            kk_1 = gg3 - exp1
-            If kk_1 > K_1 * 2 Then
-                kk_1 = K_1 * 2
-                gg3 = exp1 + kk_1
+            vChange1 = vNewRating1 - vRating1
+            If vChange1 > K_1 * 2 Then
+                vChange1 = K_1 * 2
+                vNewRating1 = vRating1 + vChange1
             End If
-            If kk_1 < K_1 * 2 * -1 Then
-                kk_1 = K_1 * 2 * -1
-                gg3 = exp1 + kk_1
+            If vChange1 < K_1 * 2 * -1 Then
+                vChange1 = K_1 * 2 * -1
+                vNewRating1 = vRating1 + vChange1
             End If
-            ll_1 = kk_1 * -1
-            gg4 = exp2 + ll_1
+            vChange2 = vChange1 * -1
+            vNewRating2 = vRating2 + vChange2
 
-            If gg3 = -1 Then a1_1 = -1
-            If gg4 = -1 Then a2_1 = -1
+            If vNewRating1 = -1 Then vLine1 = -1
+            If vNewRating2 = -1 Then vLine2 = -1
 
             ' Обрабатываем файл рейтинг
-            Dim f_1 As Integer
-            Dim f1_1 As Integer
-            f_1 = 0
-            f1_1 = 0
+            Dim vWritten1 As Integer
+            Dim vWritten2 As Integer
+            vWritten1 = 0
+            vWritten2 = 0
             If File.Exists(fName) = False Then
                 file_exist = 1
             Else
@@ -2279,13 +2279,13 @@ End1:
                     i_1 = 0
                     dd1 = reader.ReadLine() ' Считываем строку из файла в DD1
                     While dd1 <> Nothing ' Пока не дойдем до конца файла
-                        If i_1 = a1_1 Then
-                            dd1 = NickName1 + " " + gg3.ToString()
-                            f_1 = 1
+                        If i_1 = vLine1 Then
+                            dd1 = NickName1 + " " + vNewRating1.ToString()
+                            vWritten1 = 1
                         End If
-                        If i_1 = a2_1 Then
-                            dd1 = NickName2 + " " + gg4.ToString()
-                            f1_1 = 1
+                        If i_1 = vLine2 Then
+                            dd1 = NickName2 + " " + vNewRating2.ToString()
+                            vWritten2 = 1
                         End If
                         writer.WriteLine(dd1)
 
@@ -2296,14 +2296,14 @@ End1:
                 reader.Close()
             End If
 
-            If f_1 = 0 And gg3 >= 0 Then
-                dd1 = NickName1 + " " + gg3.ToString()
-                f_1 = 1
+            If vWritten1 = 0 And vNewRating1 >= 0 Then
+                dd1 = NickName1 + " " + vNewRating1.ToString()
+                vWritten1 = 1
                 writer.WriteLine(dd1)
             End If
-            If f1_1 = 0 And gg4 >= 0 Then
-                dd1 = NickName2 + " " + gg4.ToString()
-                f1_1 = 1
+            If vWritten2 = 0 And vNewRating2 >= 0 Then
+                dd1 = NickName2 + " " + vNewRating2.ToString()
+                vWritten2 = 1
                 writer.WriteLine(dd1)
             End If
 
@@ -2333,13 +2333,13 @@ End1:
             myStr = "Player2"
             NewStr = NewStr + myStr.Length.ToString() + "_" + myStr + "_" + NickName2 + "_"
             myStr = "ChangeNumRatingP1"
-            NewStr = NewStr + myStr.Length.ToString() + "_" + myStr + "_" + kk_1.ToString() + "_"
+            NewStr = NewStr + myStr.Length.ToString() + "_" + myStr + "_" + vChange1.ToString() + "_"
             myStr = "ChangeNumRatingP2"
-            NewStr = NewStr + myStr.Length.ToString() + "_" + myStr + "_" + ll_1.ToString() + "_"
+            NewStr = NewStr + myStr.Length.ToString() + "_" + myStr + "_" + vChange2.ToString() + "_"
             myStr = "NewNumRatingP1"
-            NewStr = NewStr + myStr.Length.ToString() + "_" + myStr + "_" + gg3.ToString() + "_"
+            NewStr = NewStr + myStr.Length.ToString() + "_" + myStr + "_" + vNewRating1.ToString() + "_"
             myStr = "NewNumRatingP2"
-            NewStr = NewStr + myStr.Length.ToString() + "_" + myStr + "_" + gg4.ToString() + ";"
+            NewStr = NewStr + myStr.Length.ToString() + "_" + myStr + "_" + vNewRating2.ToString() + ";"
             fSendMessageToClient(NewStr, "", CStr(vNum_Selected_GT), 5)
         Catch ex As Exception
 
