@@ -283,8 +283,8 @@ CheckTable:
         If vTcpListener Is Nothing Then Exit Sub
         While True
             Try
-                Dim myth2 As New Thread(AddressOf fClient)
-                myth2.Start(vTcpListener.AcceptTcpClient()) ' получение подключения в новом потоке и получение файла
+                Dim vThClient As New Thread(AddressOf fClient)
+                vThClient.Start(vTcpListener.AcceptTcpClient()) ' получение подключения в новом потоке и получение файла
             Catch ex As Exception
                 If ex.Message = "Не удается прочитать данные из транспортного соединения: Удаленный хост принудительно разорвал существующее подключение." Then
                     fInitTh1()
@@ -392,9 +392,9 @@ CheckTable:
             Dim ch4, ch6 As String
             Dim Poz1, j1, j2, j3, a1, kol1, kol2 As Integer
             Dim vNumberOfThePlayer, v9, kol4, kol5, kol6, kol7, vNum_Selected_GT, vNumTypeSend As Integer
-            Dim v3_1, v3_2, Size_Pole_1, f1, f2, f4, f5, a2, portnumber1, vNumClient, vPortForClient, vNumNewClient, p As Integer
+            Dim v3_1, v3_2, Size_Pole_1, f1, f2, f4, f5, a2, vPort_ToMove, vNumClient, vPortForClient, vNumNewClient, p As Integer
             Dim vSymbol_HOST, vName_Player_HOST, vPlayer_Nickname, gg, vKey, vNickName, ch7 As String
-            Dim a3 As IPAddress
+            Dim vIP_address_ToMove As IPAddress
 
             kolCycles = 0
             vIP_Client = Nothing
@@ -1528,16 +1528,16 @@ Indentificator9:
                                         If vMassGame_Tables(kol4).vGameBegun = 1 Then vMassGame_Tables(kol4).fSetTimer2()
 
                                         If vMassGame_Tables(kol4).vSymbol1 = "0" Then
-                                            a3 = vMassGame_Tables(kol4).vIP_address_P2
-                                            portnumber1 = vMassGame_Tables(kol4).vPort_P2
+                                            vIP_address_ToMove = vMassGame_Tables(kol4).vIP_address_P2
+                                            vPort_ToMove = vMassGame_Tables(kol4).vPort_P2
                                             vNumberOfThePlayer = 2
                                         Else
-                                            a3 = vMassGame_Tables(kol4).vIP_address_P1
-                                            portnumber1 = vMassGame_Tables(kol4).vPort_P1
+                                            vIP_address_ToMove = vMassGame_Tables(kol4).vIP_address_P1
+                                            vPort_ToMove = vMassGame_Tables(kol4).vPort_P1
                                             vNumberOfThePlayer = 1
                                         End If
 
-                                        If a3 Is Nothing Then Exit Sub
+                                        If vIP_address_ToMove Is Nothing Then Exit Sub
 
                                         ' Обновляем поле для одного игрока
                                         vMassGame_Tables(kol4).vFlagUpdateButtonACourseAndTextBox_P1P2_P1 = 0
@@ -1583,7 +1583,7 @@ Indentificator9:
                                                 GoTo TakeField
                                             End If
                                             ch6 = "GamePoleCreated"
-                                            fSendMessageToClient(ch6, strAnswer1, a3.ToString(), portnumber1, 2)
+                                            fSendMessageToClient(ch6, strAnswer1, vIP_address_ToMove.ToString(), vPort_ToMove, 2)
                                             Thread.Sleep(200)
 
                                             Size_Pole_1 = vMassGame_Tables(kol4).fGetSize_Pole()
@@ -1595,15 +1595,15 @@ Indentificator9:
                                             Next
 
                                             ch6 = "Get_data_pole"
-                                            fSendMessageToClient(ch6, strAnswer1, a3.ToString(), portnumber1, 2)
+                                            fSendMessageToClient(ch6, strAnswer1, vIP_address_ToMove.ToString(), vPort_ToMove, 2)
                                             Thread.Sleep(400)
                                             strAnswer1 = vMassGame_Tables(kol4).vLastCourse.ToString()
                                             ch6 = "LastCourse"
-                                            fSendMessageToClient(ch6, strAnswer1, a3.ToString(), portnumber1, 2)
+                                            fSendMessageToClient(ch6, strAnswer1, vIP_address_ToMove.ToString(), vPort_ToMove, 2)
 
                                             strAnswer1 = vMassGame_Tables(kol4).vRecordOfCourses
                                             ch6 = "Record_of_courses"
-                                            fSendMessageToClient(ch6, strAnswer1, a3.ToString(), portnumber1, 2)
+                                            fSendMessageToClient(ch6, strAnswer1, vIP_address_ToMove.ToString(), vPort_ToMove, 2)
 
                                             Thread.Sleep(1000)
 
@@ -1686,7 +1686,7 @@ Indentificator9:
                                         v3_2 = 0
                                         While 1 = 1
                                             If kolCycles = vMaxNumCycles Or vStopThreads = 1 Then Exit Sub
-                                            fSendMessageToClient("Your_course", "", a3.ToString(), portnumber1, 1)
+                                            fSendMessageToClient("Your_course", "", vIP_address_ToMove.ToString(), vPort_ToMove, 1)
                                             Thread.Sleep(400)
                                             If fCheckOnTablePresenceOnAServer(kol4) = False Then Exit While
                                             If vMassGame_Tables(kol4).vPlayer1BehindATable = 1 Then
