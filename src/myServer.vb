@@ -2400,10 +2400,8 @@ End1:
     Private Sub fCheckGameBegun(vNum_Selected_GT As Integer)
         Dim ch6 As String
         Dim x1 As IPAddress
-        Dim p1, Fp1, Fp2 As Integer
-        Fp1 = vMassGame_Tables(vNum_Selected_GT).vP1Ready
-        Fp2 = vMassGame_Tables(vNum_Selected_GT).vP2Ready
-        If Fp1 = 1 And Fp2 = 1 Then
+        Dim p1 As Integer
+        If vMassGame_Tables(vNum_Selected_GT).vP1Ready = 1 And vMassGame_Tables(vNum_Selected_GT).vP2Ready = 1 Then
             vMassGame_Tables(vNum_Selected_GT).vGameBegun = 1
             ch6 = "1"
             vMassGame_Tables(vNum_Selected_GT).fSetTimer()
